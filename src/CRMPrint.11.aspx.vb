@@ -1,0 +1,372 @@
+Imports Cylaza.Mediware.CAS.Domain
+Imports Cylaza.Mediware.CAS.Core
+
+Partial Class CRM_CRMPrint
+    Inherits System.Web.UI.Page
+
+    ''' <summary>
+    ''' Builds the printable ticket report from the request's FrmDt, ToDt, Type, ddlValue and
+    ''' ChkStatus values, fills the HTML template with it and puts the result in PrintAreaDiv. Any
+    ''' exception is logged, and the user sees a generic "Print Failed" message instead of a partial
+    ''' page.
+    ''' </summary>
+    Private Sub AgentwiseTicket()
+        Try
+            Dim ds As DataTable = New DataTable
+            Dim sHead As String = ""
+            Dim Details As String = ""
+            Dim FooterHtml As String = ""
+            Dim dFrom As Date
+            Dim dTo As Date
+            Dim Crmbll As New CrmBLL()
+            Dim sbPrintRslt As New System.Text.StringBuilder
+            Dim SlNo As Integer = 0
+            Dim Agentidtot As String = ""
+            Dim samestaffids As Integer = 0
+            Dim dt As New DataTable
+            Dim patinfo As New CrmPatientInfo
+            Dim AgentId As String = ""
+            Dim prvAgentid As String = ""
+            Dim ddlvalue As String = ""
+            Dim HtmlFile As String = ""
+            ' The template is read from disk on every request. HtmlDecode turns its entities into
+            ' literal characters before any placeholder is filled, so the values substituted later
+            ' are not decoded.
+            HtmlFile = Server.MapPath("~") & "/CRM/html/"
+            Dim dir As New System.IO.FileInfo(HtmlFile & "PrintCRMReport.html")
+            Dim str As System.IO.StreamReader = dir.OpenText
+            sHead = Server.HtmlDecode(str.ReadToEnd)
+            str.Close()
+            Dim RptType = Request("Type")
+
+            fdate = Request("FrmDt")
+            todate = Request("ToDt")
+
+            _genfun.ConvertToDate(fdate, dFrom, "dd/MM/yyyy")
+            _genfun.ConvertToDate(todate, dTo, "dd/MM/yyyy")
+            ' The grouped layout is used only when Type is "Agent" and ddlValue is "ALL". Every
+            ' other combination takes the single-agent branch, which passes ddlValue through
+            ' unchanged.
+            If Request("Type") = "Agent" And Request("ddlValue") = "ALL" Then
+                Dim Status As Boolean = HospitalInformationIncReport(sHead, "P")
+                Dim SubTyp As String = ""
+                ddlvalue = ""
+                ds = Crmbll.GetTicketDetailsReports(dFrom, dTo, ddlvalue, SubTyp, RptType)
+                ' Text columns must be encoded here, before any row value is concatenated into
+                ' markup. The loops below append string values raw and rely on this step.
+                HtmlEncodeTextColumns(ds)
+                If ds.Rows.Count > 0 Then
+                    sbPrintRslt.Clear()
+
+                    sbPrintRslt = New System.Text.StringBuilder
+                    sbPrintRslt.AppendLine("<table id='tblTaskSummary' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 12px;text-align:left;font-size:8px'>")
+                    sbPrintRslt.AppendLine("<thead id='thead1' style='background: #e3e2e2;width:32px'>")
+                    sbPrintRslt.AppendLine("<tr style='height:32px'>")
+                    sbPrintRslt.AppendLine("  <td style='width:2%;padding-left:3px' >")
+                    sbPrintRslt.AppendLine("    <b>Sl#</b>")
+                    sbPrintRslt.AppendLine("  </td>")
+                    sbPrintRslt.AppendLine(" <td style='width:5%;padding-left:3px'   >")
+                    sbPrintRslt.AppendLine("     <b>Ticket#</b>")
+                    sbPrintRslt.AppendLine("  </td>")
+                    sbPrintRslt.AppendLine(" <td style='width:5%;padding-left:3px'   >")
+                    sbPrintRslt.AppendLine("     <b>Date</b>")
+                    sbPrintRslt.AppendLine("  </td>")
+                    sbPrintRslt.AppendLine(" <td style='width:10%;padding-left:3px'   >")
+                    sbPrintRslt.AppendLine(" <b>Name</b>")
+                    sbPrintRslt.AppendLine("   </td>")
+                    sbPrintRslt.AppendLine("     <td style='width:42%;padding-left:3px' >")
+                    sbPrintRslt.AppendLine("<b>Tickets</b>")
+                    sbPrintRslt.AppendLine("</td>")
+                    sbPrintRslt.AppendLine("  <td style='width:9%;padding-left:3px' >")
+                    sbPrintRslt.AppendLine("        <b>Department</b>")
+                    sbPrintRslt.AppendLine("    </td>")
+                    sbPrintRslt.AppendLine("    <td style='width:9%;padding-left:5px'>")
+                    sbPrintRslt.AppendLine("    <b>Group</b> ")
+                    sbPrintRslt.AppendLine("    </td> ")
+                    sbPrintRslt.AppendLine("    <td style='width:9%;padding-left:5px' >")
+                    sbPrintRslt.AppendLine("  <b> Nature of Issue</b> ")
+                    sbPrintRslt.AppendLine("</td>")
+                    sbPrintRslt.AppendLine("    <td style='width:5%;padding-left:5px' >")
+                    sbPrintRslt.AppendLine("  <b> Status</b> ")
+                    sbPrintRslt.AppendLine("</td>")
+                    sbPrintRslt.AppendLine("    <td style=width:5%;padding-left:5px' >")
+                    sbPrintRslt.AppendLine("  <b>Attachment Count</b> ")
+                    sbPrintRslt.AppendLine("</td>")
+                    sbPrintRslt.AppendLine("   </tr>")
+                    sbPrintRslt.Append("</thead>")
+                    ' The row markup is repeated three times: the group-start branch, the
+                    ' continuation branch and the single-agent loop. A column change has to be
+                    ' made in all three, or the cells stop lining up under the header.
+                    For Each Dr As DataRow In ds.Rows
+                        ' This group break only works if the rows arrive ordered by
+                        ' CTC_AGENTUSCODE. If one agent's rows are split up, that agent's header
+                        ' row is printed again. A DBNull or empty agent code compares equal to the
+                        ' initial empty prvAgentid, so no header is printed for it.
+                        If prvAgentid <> Dr("CTC_AGENTUSCODE").ToString Then
+                            sbPrintRslt.AppendLine("<tr style='font-weight:bold' >")
+                            ' When AGENTNAME is DBNull, an empty header row is still written.
+                            If Not IsDBNull(Dr("AGENTNAME")) Then : sbPrintRslt.AppendLine("<td Style='text-align: left;padding:5px 0px 5px 5px; background-color: #F5EEE3;' colspan='10'><h3>Agent Name : " & Dr("AGENTNAME") & "</h3></td>") : End If
+                            sbPrintRslt.AppendLine("</tr>")
+                            ' SlNo runs across all agents and is never reset per group. With two
+                            ' agents holding three and two tickets, the rows are numbered 1 to 5.
+                            SlNo = SlNo + 1
+                            sbPrintRslt.AppendLine("<tr  >")
+                            sbPrintRslt.AppendLine("<td   style='width:2%;padding-left:5px' class='TdBorder'>")
+                            sbPrintRslt.AppendLine(SlNo.ToString)
+                            sbPrintRslt.AppendLine("</td>")
+                            sbPrintRslt.AppendLine(" <td style='width:5%;padding-left:5px' class='TdBorder'>")
+                            If Not IsDBNull(Dr("CT_SLNO")) Then : sbPrintRslt.AppendLine("<a class='IdCtslno' data-slno='" & Dr("CT_SLNO") & "' >") : sbPrintRslt.AppendLine(Dr("CT_SLNO")) : sbPrintRslt.AppendLine("</a>") : End If
+                            sbPrintRslt.AppendLine("  </td>")
+                            sbPrintRslt.AppendLine(" <td style='width:5%;padding-left:5px'class='TdBorder'>")
+                            If Not IsDBNull(Dr("TSD_DATE")) Then : sbPrintRslt.AppendLine(_genfun.GetDateString(Dr("TSD_DATE"), "dd/MM/yyyy")) : End If
+                            sbPrintRslt.AppendLine("  </td>")
+                            sbPrintRslt.AppendLine("  <td style='width:10%;padding-left:5px'  class='TdBorder'>")
+                            If Not IsDBNull(Dr("CTC_NAME")) Then : sbPrintRslt.AppendLine(Dr("CTC_NAME")) : End If
+                            sbPrintRslt.AppendLine("   </td>")
+                            sbPrintRslt.AppendLine(" <td style='width:42%;padding-left:5px' class='TdBorder'>")
+                            ' With ChkStatus "Y" the cell shows the subject in bold followed by
+                            ' the detail. Any other value shows only the subject.
+                            If Request("ChkStatus") = "Y" Then
+                                sbPrintRslt.AppendLine("<div style='font-weight: bold;padding-bottom:5px;'>")
+                                If Not IsDBNull(Dr("TSC_SUBJECT")) Then : sbPrintRslt.AppendLine(Dr("TSC_SUBJECT")) : End If
+                                sbPrintRslt.AppendLine("</div>")
+                                sbPrintRslt.AppendLine("<div style:'padding-bottom:2px' >")
+                                If Not IsDBNull(Dr("TSC_DETAIL")) Then : sbPrintRslt.AppendLine(Dr("TSC_DETAIL")) : End If
+                                sbPrintRslt.AppendLine("</div>")
+                            Else
+                                If Not IsDBNull(Dr("TSC_SUBJECT")) Then : sbPrintRslt.AppendLine(Dr("TSC_SUBJECT")) : End If
+
+                            End If
+                            sbPrintRslt.AppendLine("    </td>")
+                            sbPrintRslt.AppendLine("    <td style='width:9%;padding-left:5px' class='TdBorder'>")
+                            If Not IsDBNull(Dr("GRC_DESC")) Then : sbPrintRslt.AppendLine(Dr("GRC_DESC")) : End If
+                            sbPrintRslt.AppendLine("    </td> ")
+                            sbPrintRslt.AppendLine("    <td style='width:9%;padding-left:5px' class='TdBorder' >")
+                            If Not IsDBNull(Dr("SGC_DESC")) Then : sbPrintRslt.AppendLine(Dr("SGC_DESC")) : End If
+                            sbPrintRslt.AppendLine("</td>")
+                            sbPrintRslt.AppendLine("<td style='width:9%;padding-left:5px' class='TdBorder'>")
+                            If Not IsDBNull(Dr("PFC_OPTION")) Then : sbPrintRslt.AppendLine(Dr("PFC_OPTION")) : End If
+                            sbPrintRslt.AppendLine("   </td>")
+                            sbPrintRslt.AppendLine("    <td style='width:5%;padding-left:5px' class='TdBorder'>")
+                            If Not IsDBNull(Dr("TSC_STATUS")) Then : sbPrintRslt.AppendLine(Dr("TSC_STATUS")) : End If
+                            sbPrintRslt.AppendLine("</td>")
+                            sbPrintRslt.AppendLine("    <td style='width:5%;text-align:right;padding-right:15px' class='TdBorder'>")
+                            ' The cell under the "Attachment Count" heading is filled from
+                            ' TICKETCOUNT.
+                            If Not IsDBNull(Dr("TICKETCOUNT")) Then : sbPrintRslt.AppendLine(Dr("TICKETCOUNT")) : End If
+                            sbPrintRslt.AppendLine("</td>")
+                            sbPrintRslt.AppendLine("</tr>")
+                        Else
+                            SlNo = SlNo + 1
+                            sbPrintRslt.AppendLine("<tr  >")
+                            sbPrintRslt.AppendLine("<td   style='width:2%;padding-left:5px'class='TdBorder'>")
+                            sbPrintRslt.AppendLine(SlNo.ToString)
+                            sbPrintRslt.AppendLine("</td>")
+                            sbPrintRslt.AppendLine(" <td style='width:5%;padding-left:5px'class='TdBorder'>")
+                            If Not IsDBNull(Dr("CT_SLNO")) Then : sbPrintRslt.AppendLine("<a class='IdCtslno' data-slno='" & Dr("CT_SLNO") & "' >") : sbPrintRslt.AppendLine(Dr("CT_SLNO")) : sbPrintRslt.AppendLine("</a>") : End If
+                            sbPrintRslt.AppendLine("  </td>")
+                            sbPrintRslt.AppendLine(" <td style='width:5%;padding-left:5px'class='TdBorder'>")
+                            If Not IsDBNull(Dr("TSD_DATE")) Then : sbPrintRslt.AppendLine(_genfun.GetDateString(Dr("TSD_DATE"), "dd/MM/yyyy")) : End If
+                            sbPrintRslt.AppendLine("  </td>")
+                            sbPrintRslt.AppendLine("  <td style='width:10%;padding-left:5px' class='TdBorder' >")
+                            If Not IsDBNull(Dr("CTC_NAME")) Then : sbPrintRslt.AppendLine(Dr("CTC_NAME")) : End If
+                            sbPrintRslt.AppendLine("   </td>")
+                            sbPrintRslt.AppendLine(" <td style='width:42%;padding-left:5px' class='TdBorder'>")
+                            If Request("ChkStatus") = "Y" Then
+                                sbPrintRslt.AppendLine("<div style='font-weight: bold;padding-bottom:5px;'>")
+                                If Not IsDBNull(Dr("TSC_SUBJECT")) Then : sbPrintRslt.AppendLine(Dr("TSC_SUBJECT")) : End If
+                                sbPrintRslt.AppendLine("</div>")
+                                sbPrintRslt.AppendLine("<div style:'padding-bottom:2px' >")
+                                If Not IsDBNull(Dr("TSC_DETAIL")) Then : sbPrintRslt.AppendLine(Dr("TSC_DETAIL")) : End If
+                                sbPrintRslt.AppendLine("</div>")
+                            Else
+                                If Not IsDBNull(Dr("TSC_SUBJECT")) Then : sbPrintRslt.AppendLine(Dr("TSC_SUBJECT")) : End If
+
+                            End If
+                            sbPrintRslt.AppendLine("    </td>")
+                            sbPrintRslt.AppendLine("    <td style='width:9%;padding-left:5px' class='TdBorder'>")
+                            If Not IsDBNull(Dr("GRC_DESC")) Then : sbPrintRslt.AppendLine(Dr("GRC_DESC")) : End If
+                            sbPrintRslt.AppendLine("    </td> ")
+                            sbPrintRslt.AppendLine("    <td style='width:9%;padding-left:5px' class='TdBorder' >")
+                            If Not IsDBNull(Dr("SGC_DESC")) Then : sbPrintRslt.AppendLine(Dr("SGC_DESC")) : End If
+                            sbPrintRslt.AppendLine("</td>")
+                            sbPrintRslt.AppendLine("<td style='width:9%;padding-left:5px' class='TdBorder'>")
+                            If Not IsDBNull(Dr("PFC_OPTION")) Then : sbPrintRslt.AppendLine(Dr("PFC_OPTION")) : End If
+                            sbPrintRslt.AppendLine("   </td>")
+                            sbPrintRslt.AppendLine("    <td style='width:5%;padding-left:5px' class='TdBorder'>")
+                            If Not IsDBNull(Dr("TSC_STATUS")) Then : sbPrintRslt.AppendLine(Dr("TSC_STATUS")) : End If
+                            sbPrintRslt.AppendLine("</td>")
+                            sbPrintRslt.AppendLine("    <td style='width:5%;text-align:right;padding-right:15px' class='TdBorder'>")
+                            If Not IsDBNull(Dr("TICKETCOUNT")) Then : sbPrintRslt.AppendLine(Dr("TICKETCOUNT")) : End If
+                            sbPrintRslt.AppendLine("</td>")
+                            sbPrintRslt.AppendLine("</tr>")
+                        End If
+                        ' This update must come after the row is written so that the next row is
+                        ' compared against this one.
+                        prvAgentid = Dr("CTC_AGENTUSCODE").ToString
+
+                    Next
+
+
+                End If
+
+            Else
+                Dim Status As Boolean = HospitalInformationIncReport(sHead, "P")
+                Dim SubTyp As String = ""
+                ddlvalue = Request("ddlValue")
+                ds = Crmbll.GetTicketDetailsReports(dFrom, dTo, ddlvalue, SubTyp, RptType)
+                HtmlEncodeTextColumns(ds)
+                ' With no rows, sbPrintRslt stays empty and [Details] is replaced with an empty
+                ' string. The page then prints only the template header.
+                If ds.Rows.Count > 0 Then
+                    sbPrintRslt.Clear()
+
+                    sbPrintRslt = New System.Text.StringBuilder
+                    sbPrintRslt.AppendLine("<div> <table style='margin-left: 1%;width:97%;padding-top:10px '>")
+                    sbPrintRslt.AppendLine("   <tr style='text-align:left ;font-weight:bold;'>")
+                    sbPrintRslt.AppendLine(" <td style='width:4%'>Agent :</td>")
+                    sbPrintRslt.AppendLine("    <td style='width:90%;text-align:left '><b>")
+                    ' The agent name is taken from the first row only, so this assumes every
+                    ' returned row belongs to the selected agent.
+                    If Not IsDBNull(ds.Rows(0)("AGENTNAME")) Then : sbPrintRslt.AppendLine(ds.Rows(0)("AGENTNAME")) : End If
+                    sbPrintRslt.AppendLine("</b></td>")
+                    sbPrintRslt.AppendLine("</table></div>")
+                    sbPrintRslt.AppendLine("<table id='tblTaskSummary' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 12px;text-align:left;font-size:8px'>")
+                    sbPrintRslt.AppendLine("<thead id='thead1' style='background: #e3e2e2;width:32px'>")
+                    sbPrintRslt.AppendLine("<tr style='height:32px'>")
+                    sbPrintRslt.AppendLine("  <td style='width:2%;padding-left:3px' >")
+                    sbPrintRslt.AppendLine("    <b>Sl#</b>")
+                    sbPrintRslt.AppendLine("  </td>")
+                    sbPrintRslt.AppendLine(" <td style='width:5%;padding-left:3px'   >")
+                    sbPrintRslt.AppendLine("     <b>Ticket#</b>")
+                    sbPrintRslt.AppendLine("  </td>")
+                    sbPrintRslt.AppendLine(" <td style='width:5%;padding-left:3px'   >")
+                    sbPrintRslt.AppendLine("     <b>Date</b>")
+                    sbPrintRslt.AppendLine("  </td>")
+                    sbPrintRslt.AppendLine(" <td style='width:10%;padding-left:3px'   >")
+                    sbPrintRslt.AppendLine(" <b>Name</b>")
+                    sbPrintRslt.AppendLine("   </td>")
+                    sbPrintRslt.AppendLine("     <td style='width:42%;padding-left:3px' >")
+                    sbPrintRslt.AppendLine("<b>Tickets</b>")
+                    sbPrintRslt.AppendLine("</td>")
+                    sbPrintRslt.AppendLine("  <td style='width:9%;padding-left:3px' >")
+                    sbPrintRslt.AppendLine("        <b>Department</b>")
+                    sbPrintRslt.AppendLine("    </td>")
+                    sbPrintRslt.AppendLine("    <td style='width:9%;padding-left:5px'>")
+                    sbPrintRslt.AppendLine("    <b>Group</b> ")
+                    sbPrintRslt.AppendLine("    </td> ")
+                    sbPrintRslt.AppendLine("    <td style='width:9%;padding-left:5px' >")
+                    sbPrintRslt.AppendLine("  <b> Nature of Issue</b> ")
+                    sbPrintRslt.AppendLine("</td>")
+                    sbPrintRslt.AppendLine("    <td style='width:5%;padding-left:5px' >")
+                    sbPrintRslt.AppendLine("  <b> Status</b> ")
+                    sbPrintRslt.AppendLine("</td>")
+                    sbPrintRslt.AppendLine("    <td style=width:5%;padding-left:5px' >")
+                    sbPrintRslt.AppendLine("  <b>Attachment Count</b> ")
+                    sbPrintRslt.AppendLine("</td>")
+                    sbPrintRslt.AppendLine("   </tr>")
+                    sbPrintRslt.Append("</thead>")
+
+                    For Each Dr As DataRow In ds.Rows
+                        SlNo = SlNo + 1
+                        sbPrintRslt.AppendLine("<tr  >")
+                        sbPrintRslt.AppendLine("<td   style='width:2%;padding-left:5px' class='TdBorder'>")
+                        sbPrintRslt.AppendLine(SlNo.ToString)
+                        sbPrintRslt.AppendLine("</td>")
+                        sbPrintRslt.AppendLine(" <td style='width:5%;padding-left:5px' class='TdBorder'>")
+                        If Not IsDBNull(Dr("CT_SLNO")) Then : sbPrintRslt.AppendLine("<a class='IdCtslno' data-slno='" & Dr("CT_SLNO") & "' >") : sbPrintRslt.AppendLine(Dr("CT_SLNO")) : sbPrintRslt.AppendLine("</a>") : End If
+                        sbPrintRslt.AppendLine("  </td>")
+                        sbPrintRslt.AppendLine(" <td style='width:5%;padding-left:5px' class='TdBorder'>")
+                        If Not IsDBNull(Dr("TSD_DATE")) Then : sbPrintRslt.AppendLine(_genfun.GetDateString(Dr("TSD_DATE"), "dd/MM/yyyy")) : End If
+                        sbPrintRslt.AppendLine("  </td>")
+                        sbPrintRslt.AppendLine("  <td style='width:10%;padding-left:5px' class='TdBorder' >")
+                        If Not IsDBNull(Dr("CTC_NAME")) Then : sbPrintRslt.AppendLine(Dr("CTC_NAME")) : End If
+                        sbPrintRslt.AppendLine("   </td>")
+                        sbPrintRslt.AppendLine(" <td style='width:42%;padding-left:5px' class='TdBorder'>")
+                        If Request("ChkStatus") = "Y" Then
+                            sbPrintRslt.AppendLine("<div style='font-weight: bold;padding-bottom:5px;'>")
+                            If Not IsDBNull(Dr("TSC_SUBJECT")) Then : sbPrintRslt.AppendLine(Dr("TSC_SUBJECT")) : End If
+                            sbPrintRslt.AppendLine("</div>")
+                            sbPrintRslt.AppendLine("<div style:'padding-bottom:2px' >")
+                            If Not IsDBNull(Dr("TSC_DETAIL")) Then : sbPrintRslt.AppendLine(Dr("TSC_DETAIL")) : End If
+                            sbPrintRslt.AppendLine("</div>")
+                        Else
+                            If Not IsDBNull(Dr("TSC_SUBJECT")) Then : sbPrintRslt.AppendLine(Dr("TSC_SUBJECT")) : End If
+
+                        End If
+                        sbPrintRslt.AppendLine("    </td>")
+                        sbPrintRslt.AppendLine("    <td style='width:9%;padding-left:5px' class='TdBorder'>")
+                        If Not IsDBNull(Dr("GRC_DESC")) Then : sbPrintRslt.AppendLine(Dr("GRC_DESC")) : End If
+                        sbPrintRslt.AppendLine("    </td> ")
+                        sbPrintRslt.AppendLine("    <td style='width:9%;padding-left:5px'  class='TdBorder'>")
+                        If Not IsDBNull(Dr("SGC_DESC")) Then : sbPrintRslt.AppendLine(Dr("SGC_DESC")) : End If
+                        sbPrintRslt.AppendLine("</td>")
+                        sbPrintRslt.AppendLine("<td style='width:9%;padding-left:5px' class='TdBorder'>")
+                        If Not IsDBNull(Dr("PFC_OPTION")) Then : sbPrintRslt.AppendLine(Dr("PFC_OPTION")) : End If
+                        sbPrintRslt.AppendLine("   </td>")
+                        sbPrintRslt.AppendLine("    <td style='width:5%;padding-left:5px' class='TdBorder' >")
+                        If Not IsDBNull(Dr("TSC_STATUS")) Then : sbPrintRslt.AppendLine(Dr("TSC_STATUS")) : End If
+                        sbPrintRslt.AppendLine("</td>")
+                        sbPrintRslt.AppendLine("    <td style='width:5%;text-align:right;padding-right:15px' class='TdBorder' >")
+                        If Not IsDBNull(Dr("TICKETCOUNT")) Then : sbPrintRslt.AppendLine(Dr("TICKETCOUNT")) : End If
+                        sbPrintRslt.AppendLine("</td>")
+                        sbPrintRslt.AppendLine("</tr>")
+                    Next
+
+
+                End If
+            End If
+            ' The dates are echoed from the request, so they are encoded here.
+            ' HtmlEncodeTextColumns only covers the DataTable.
+            sHead = sHead.Replace("[FromDate]", Server.HtmlEncode(fdate))
+            sHead = sHead.Replace("[ToDate]", Server.HtmlEncode(todate))
+            _genfun.ConvertToDate(fdate, dFrom, "dd/MM/yyyy")
+            _genfun.ConvertToDate(todate, dTo, "dd/MM/yyyy")
+            ' The same title is used for both the grouped and the single-agent layout.
+            sHead = sHead.Replace("[REPOTITLE]", "Agent wise Task")
+            ' [Details] is substituted after the date and title tokens but before [UserName] and
+            ' [PrintedDate]. As a result, those two tokens are also replaced if they appear inside
+            ' ticket text, while the earlier tokens are not. HtmlEncode leaves square brackets
+            ' unchanged.
+            sHead = sHead.Replace("[Details]", sbPrintRslt.ToString)
+            sHead = sHead.Replace("[UserName]", Server.HtmlEncode(StrConv(Session("UserName"), VbStrConv.ProperCase)))
+            ' Today() carries no time of day. StrConv Uppercase capitalises the whole formatted
+            ' string, including the month abbreviation.
+            sHead = sHead.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Today(), "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
+            ' InnerHtml takes the string as markup. Any value that reached sHead without passing
+            ' through HtmlEncode is rendered as HTML.
+            PrintAreaDiv.InnerHtml = sHead
+        Catch ex As Exception
+            ' The log entry records the method name and the raw URL so the failing request can be
+            ' identified. The exception is not rethrown, and PrintAreaDiv keeps whatever it held
+            ' before.
+            _genfun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
+            _genfun.RunScript(Me, "ShowError('Error','Print Failed ');", True)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Replaces every non-null value in each String column with its HTML-encoded form, in place.
+    ''' Running it twice on the same table double-encodes, so "&amp;" becomes "&amp;amp;amp;".
+    ''' Non-string columns such as dates and numbers are left as they are.
+    ''' </summary>
+    Private Shared Sub HtmlEncodeTextColumns(ByVal table As DataTable)
+        For Each col As DataColumn In table.Columns
+            If col.DataType Is GetType(String) Then
+                ' Assigning to a read-only column throws, so the flag is cleared before the column
+                ' is rewritten.
+                col.ReadOnly = False
+                ' Encoding lengthens text, for example one "&" becomes five characters in "&amp;".
+                ' Removing the length limit stops a value that was within MaxLength from throwing
+                ' once encoded.
+                col.MaxLength = -1
+                For Each row As DataRow In table.Rows
+                    If Not IsDBNull(row(col)) Then row(col) = System.Web.HttpUtility.HtmlEncode(CStr(row(col)))
+                Next
+            End If
+        Next
+    End Sub
+
+
+
+End Class
