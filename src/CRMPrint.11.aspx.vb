@@ -345,27 +345,6 @@ Partial Class CRM_CRMPrint
         End Try
     End Sub
 
-    ''' <summary>
-    ''' Replaces every non-null value in each String column with its HTML-encoded form, in place.
-    ''' Running it twice on the same table double-encodes, so "&amp;" becomes "&amp;amp;amp;".
-    ''' Non-string columns such as dates and numbers are left as they are.
-    ''' </summary>
-    Private Shared Sub HtmlEncodeTextColumns(ByVal table As DataTable)
-        For Each col As DataColumn In table.Columns
-            If col.DataType Is GetType(String) Then
-                ' Assigning to a read-only column throws, so the flag is cleared before the column
-                ' is rewritten.
-                col.ReadOnly = False
-                ' Encoding lengthens text, for example one "&" becomes five characters in "&amp;".
-                ' Removing the length limit stops a value that was within MaxLength from throwing
-                ' once encoded.
-                col.MaxLength = -1
-                For Each row As DataRow In table.Rows
-                    If Not IsDBNull(row(col)) Then row(col) = System.Web.HttpUtility.HtmlEncode(CStr(row(col)))
-                Next
-            End If
-        Next
-    End Sub
 
 
 

@@ -10,8 +10,8 @@ Imports System.Xml.XPath
 Imports System.Text
 Imports System.Web.UI.HtmlControls
 Imports System.Net.Mail
-Imports Cylaza.Sysatro.CAS.Domain
-Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Mediware.CAS.Domain
+Imports Cylaza.Mediware.CAS.Core
 
 
 Partial Public Class CRM_CRMPrint
@@ -374,9 +374,6 @@ Partial Public Class CRM_CRMPrint
         End Try
     End Sub
 
-    Private Function HtmlText(ByVal value As Object) As String
-        Return HttpUtility.HtmlEncode(Convert.ToString(value))
-    End Function
 
 #End Region
 

@@ -11,9 +11,6 @@ Imports Cylaza.Mediware.CAS.Core
 Partial Class CRM_CRMPrint
     Inherits System.Web.UI.Page
 
-    Private Function HtmlText(ByVal value As Object) As String
-        Return HttpUtility.HtmlEncode(Convert.ToString(value))
-    End Function
 #Region "Ticket Priority wise"
 
     Private Sub PrioritywiseTickets()

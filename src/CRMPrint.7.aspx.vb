@@ -2,8 +2,8 @@ Imports System.Data
 Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Text
-Imports Cylaza.Sysatro.CAS.Core
-Imports Cylaza.Sysatro.CAS.Domain
+Imports Cylaza.Mediware.CAS.Core
+Imports Cylaza.Mediware.CAS.Domain
 Imports System.Web
 
 Partial Class CRM_CRMPrint
@@ -359,8 +359,5 @@ Partial Class CRM_CRMPrint
         End Try
     End Sub
 
-    Private Function HtmlText(ByVal value As Object) As String
-        Return HttpUtility.HtmlEncode(Convert.ToString(value))
-    End Function
 
 End Class

@@ -9,8 +9,8 @@ Imports System.IO
 Imports System.Text
 Imports System.Security.Cryptography
 Imports System.Web.UI.MasterPage
-Imports Cylaza.Sysatro.CAS.Domain
-Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Mediware.CAS.Domain
+Imports Cylaza.Mediware.CAS.Core
 
 Partial Class CRM_CRMPrint : Inherits System.Web.UI.Page
 
@@ -371,9 +371,6 @@ Partial Class CRM_CRMPrint : Inherits System.Web.UI.Page
         End Try
     End Sub
 
-    Private Function HtmlText(ByVal value As Object) As String
-        Return HttpUtility.HtmlEncode(Convert.ToString(value))
-    End Function
 #End Region
 
 End Class

@@ -353,9 +353,6 @@ Partial Public Class CRM_CRMPrint
         End Try
     End Sub
 
-    Private Shared Function HtmlText(ByVal value As Object) As String
-        Return HttpUtility.HtmlEncode(Convert.ToString(value))
-    End Function
 
 
 #End Region

@@ -284,6 +284,7 @@ Partial Public Class CRM_CRMPrint
             strHTML = strHTML.Replace("[DOB]", crmpatientinfo.PtDob)
             strHTML = strHTML.Replace("[Address]", crmpatientinfo.PtAddress)
             strHTML = strHTML.Replace("[Mobile]", crmpatientinfo.PtMobile)
+            strHTML = strHTML.Replace("[AGE]", crmpatientinfo.PtAge)
             strHTML = strHTML.Replace("  [REPOTITLE]", "Patient Visit Details")
             strHTML = strHTML.Replace("[Details]", tabledata.ToString)
             strHTML = strHTML.Replace("[UserName]", StrConv(CType(Session("UserName"), String), VbStrConv.ProperCase))

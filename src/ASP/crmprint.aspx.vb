@@ -1,6 +1,6 @@
 Imports System.Web.UI
 Imports System.Web.UI.HtmlControls
-Imports CylazaFx40.Sysatro.CAS.Domain
+Imports Cylaza.Mediware.CAS.Domain
 Imports System.Web
 Namespace ASP
 <Global.System.Runtime.CompilerServices.CompilerGlobalScope()> _
