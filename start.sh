@@ -76,7 +76,7 @@ cd "$here/src"
 MONO_IOMAP=all nohup fastcgi-mono-server4 "/applications=/:$here/src/" "/socket=tcp:127.0.0.1:$FASTCGI_PORT" \
     >"$run/fastcgi.log" 2>&1 &
 echo $! > "$run/fastcgi.pid"
-nginx -c "$run/nginx.conf"
+nginx -c "$run/nginx.conf" </dev/null >>"$run/nginx.log" 2>&1
 
 for _ in $(seq 1 120); do
     if curl -s -o /dev/null "http://127.0.0.1:$PORT/stubs/SignIn.ashx"; then
