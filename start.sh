@@ -79,7 +79,7 @@ echo $! > "$run/fastcgi.pid"
 nginx -c "$run/nginx.conf" </dev/null >>"$run/nginx.log" 2>&1
 
 for _ in $(seq 1 120); do
-    if curl -s -o /dev/null "http://127.0.0.1:$PORT/stubs/SignIn.ashx"; then
+    if curl -sf -o /dev/null "http://127.0.0.1:$PORT/stubs/SignIn.ashx"; then
         echo "The print page is served at http://127.0.0.1:$PORT/CRM/CRMPrint.aspx"
         exit 0
     fi

@@ -268,6 +268,7 @@ Partial Class CRM_CRMPrint
             strpraway = strpraway.Replace("[DOB]", Server.HtmlEncode(_crm.PtDob))
             strpraway = strpraway.Replace("[Address]", Server.HtmlEncode(_crm.PtAddress))
             strpraway = strpraway.Replace("[Mobile]", Server.HtmlEncode(_crm.PtMobile))
+            strpraway = strpraway.Replace("[AGE]", Server.HtmlEncode(_crm.PtAge))
 
             strpraway = strpraway.Replace("[REPOTITLE]", "Pending Bills Alert")
 

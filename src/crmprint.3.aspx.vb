@@ -109,7 +109,7 @@ Partial Class CRM_CRMPrint
                     ' previous row. Only a group's first row gets the rule line, the next serial
                     ' number and the policy number, company, policy name and request date cells.
                     ' Later rows in the group leave those cells blank.
-                    If PTNO = _dt.Rows(i)("INS_POLICYNO") AndAlso COMPANY = _dt.Rows(i)("COMPANY").ToString() AndAlso POLICY = _dt.Rows(i)("POLICY").ToString() AndAlso REQUESTDATE = _genfun.GetDateString(CDate(_dt.Rows(i)("APPROVEDDATE").ToString()), "dd/MM/yyyy") Then
+                    If PTNO = _dt.Rows(i)("INS_POLICYNO") AndAlso COMPANY = _dt.Rows(i)("COMPANY").ToString() AndAlso POLICY = _dt.Rows(i)("POLICY").ToString() AndAlso REQUESTDATE = _genfun.GetDateString(CDate(_dt.Rows(i)("REQUESTDATE").ToString()), "dd/MM/yyyy") Then
                         bool = False
                     Else
                         bool = True
@@ -308,6 +308,7 @@ Partial Class CRM_CRMPrint
                 Html = Html.Replace("[DOB]", Server.HtmlEncode(_patient.PtDob))
                 Html = Html.Replace("[Address]", Server.HtmlEncode(_patient.PtAddress))
                 Html = Html.Replace("[Mobile]", Server.HtmlEncode(_patient.PtMobile))
+                Html = Html.Replace("[AGE]", Server.HtmlEncode(_patient.PtAge))
                 Html = Html.Replace("[Details]", sb.ToString)
                 Html = Html.Replace("[UserName]", Server.HtmlEncode(StrConv(Session("UserName"), VbStrConv.ProperCase)))
                 ' This report prints the date without a time.

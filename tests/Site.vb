@@ -30,7 +30,7 @@ Public Module Site
     Public Sub AddPatient(ByVal ptNo As String, ByVal fullName As String)
         Sql("INSERT INTO hospital VALUES ('H1', @p0, '12 Main St', NULL, NULL, NULL, '555-0100', NULL) ON CONFLICT (ho_code) DO UPDATE" &
             " SET (hospital_name, address1, address2, address3, address4, phone, email) = (@p0, '12 Main St', NULL, NULL, NULL, '555-0100', NULL)", HospitalName)
-        For Each table As String In {"visit"}
+        For Each table As String In {"insurance_request", "insurance_approval", "insurance_policy", "bill_line", "procedure_order", "lab_bill", "visit"}
             Sql("DELETE FROM " & table & " WHERE pt_no = @p0", ptNo)
         Next
         Sql("DELETE FROM patient WHERE pt_no = @p0", ptNo)
@@ -57,9 +57,9 @@ Public Module Site
         Return If(start < 0, "", page.Substring(start))
     End Function
 
-    ''' <summary>The text of the report with tags and runs of white space folded to one space.</summary>
+    ''' <summary>The text of the report: tags dropped, entities decoded, white space folded to one space.</summary>
     Public Function Text(ByVal html As String) As String
-        Return Regex.Replace(Regex.Replace(html, "<[^>]*>", " "), "\s+", " ")
+        Return Regex.Replace(WebUtility.HtmlDecode(Regex.Replace(html, "<[^>]*>", " ")), "\s+", " ")
     End Function
 
 End Module

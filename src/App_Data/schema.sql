@@ -42,3 +42,92 @@ CREATE TABLE IF NOT EXISTS visit (
     pharmacy_time timestamp
 );
 CREATE INDEX IF NOT EXISTS visit_patient ON visit (pt_no, ho_code, visit_time);
+
+-- A laboratory bill and the times its result went through.
+CREATE TABLE IF NOT EXISTS lab_bill (
+    bm_no varchar(20) PRIMARY KEY,
+    pt_no varchar(20) NOT NULL REFERENCES patient,
+    ho_code varchar(10) NOT NULL REFERENCES hospital,
+    bill_date timestamp NOT NULL,
+    sample_accepted timestamp,
+    result_entered timestamp,
+    result_checked timestamp,
+    delivered timestamp
+);
+CREATE INDEX IF NOT EXISTS lab_bill_patient ON lab_bill (pt_no);
+
+-- A procedure ordered for a patient; pending until it is billed.
+CREATE TABLE IF NOT EXISTS procedure_order (
+    order_no serial PRIMARY KEY,
+    pt_no varchar(20) NOT NULL REFERENCES patient,
+    ho_code varchar(10) NOT NULL REFERENCES hospital,
+    ordered_time timestamp NOT NULL,
+    procedure_date date,
+    patient_type text,
+    doctor_name text,
+    requested_from text,
+    outlet text,
+    billed boolean NOT NULL DEFAULT false
+);
+CREATE INDEX IF NOT EXISTS procedure_order_patient ON procedure_order (pt_no, ho_code);
+
+-- One line of a bill: a procedure or item billed to a patient, in a visit or not.
+CREATE TABLE IF NOT EXISTS bill_line (
+    id serial PRIMARY KEY,
+    bill_no varchar(20) NOT NULL,
+    pt_no varchar(20) NOT NULL REFERENCES patient,
+    ho_code varchar(10) NOT NULL REFERENCES hospital,
+    vs_no varchar(20) REFERENCES visit,
+    bill_date timestamp NOT NULL,
+    doctor_name text,
+    procedure_name text NOT NULL,
+    item_type text NOT NULL DEFAULT '',
+    patient_type char(2) NOT NULL DEFAULT 'OP',
+    qty numeric(12, 2) NOT NULL DEFAULT 1,
+    loose numeric(12, 2),
+    rate numeric(12, 2) NOT NULL DEFAULT 0,
+    gross numeric(12, 2) NOT NULL DEFAULT 0,
+    discount numeric(12, 2) NOT NULL DEFAULT 0,
+    amount numeric(12, 2) NOT NULL DEFAULT 0
+);
+CREATE INDEX IF NOT EXISTS bill_line_patient ON bill_line (pt_no, ho_code, bill_date);
+CREATE INDEX IF NOT EXISTS bill_line_visit ON bill_line (vs_no);
+
+CREATE TABLE IF NOT EXISTS insurance_policy (
+    policy_no varchar(30) PRIMARY KEY,
+    pt_no varchar(20) NOT NULL REFERENCES patient,
+    company text NOT NULL,
+    policy_name text,
+    scheme_name text,
+    valid_to date
+);
+CREATE INDEX IF NOT EXISTS insurance_policy_patient ON insurance_policy (pt_no);
+
+-- A procedure of an insured package and the state of its approval.
+CREATE TABLE IF NOT EXISTS insurance_approval (
+    id serial PRIMARY KEY,
+    pt_no varchar(20) NOT NULL REFERENCES patient,
+    ho_code varchar(10) NOT NULL REFERENCES hospital,
+    package_code varchar(20) NOT NULL,
+    package_desc text,
+    bill_date timestamp,
+    procedure_desc text,
+    approval_date timestamp,
+    bill_status char(1),
+    package_status char(1)
+);
+CREATE INDEX IF NOT EXISTS insurance_approval_patient ON insurance_approval (pt_no, ho_code);
+
+-- An approved request to the insurer, one row a procedure (PROC) or surgery (SURG).
+CREATE TABLE IF NOT EXISTS insurance_request (
+    id serial PRIMARY KEY,
+    policy_no varchar(30) NOT NULL REFERENCES insurance_policy,
+    pt_no varchar(20) NOT NULL REFERENCES patient,
+    ho_code varchar(10) NOT NULL REFERENCES hospital,
+    request_date timestamp NOT NULL,
+    approved_date timestamp NOT NULL,
+    doctor_name text,
+    procedure_name text,
+    proc_surg varchar(4)
+);
+CREATE INDEX IF NOT EXISTS insurance_request_patient ON insurance_request (pt_no, ho_code);
