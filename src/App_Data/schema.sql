@@ -131,3 +131,36 @@ CREATE TABLE IF NOT EXISTS insurance_request (
     proc_surg varchar(4)
 );
 CREATE INDEX IF NOT EXISTS insurance_request_patient ON insurance_request (pt_no, ho_code);
+
+-- CRM tickets and the code tables their reports group by.
+CREATE TABLE IF NOT EXISTS crm_ticket_status (tsc_id varchar(10) PRIMARY KEY, tsc_status text NOT NULL);
+CREATE TABLE IF NOT EXISTS crm_department (gr_code varchar(10) PRIMARY KEY, grc_desc text NOT NULL);
+CREATE TABLE IF NOT EXISTS crm_group (sg_code varchar(10) PRIMARY KEY, sgc_desc text NOT NULL);
+CREATE TABLE IF NOT EXISTS crm_issue_type (pfop_slno varchar(10) PRIMARY KEY, pfc_option text NOT NULL);
+CREATE TABLE IF NOT EXISTS crm_request_type (cr_code varchar(10) PRIMARY KEY, crc_desc text NOT NULL);
+CREATE TABLE IF NOT EXISTS crm_priority (cp_code varchar(10) PRIMARY KEY, cpc_priority text NOT NULL);
+CREATE TABLE IF NOT EXISTS crm_agent (agent_code varchar(20) PRIMARY KEY, agent_name text NOT NULL);
+
+-- The page's conditions name this table CRMTICKETS and its columns.
+CREATE TABLE IF NOT EXISTS crmtickets (
+    ct_slno serial PRIMARY KEY,
+    tsd_date timestamp NOT NULL,
+    ctc_name text,
+    tsc_subject text,
+    tsc_detail text,
+    tsc_id varchar(10) REFERENCES crm_ticket_status,
+    gr_code varchar(10) REFERENCES crm_department,
+    sg_code varchar(10) REFERENCES crm_group,
+    pfop_slno varchar(10) REFERENCES crm_issue_type,
+    cr_code varchar(10) REFERENCES crm_request_type,
+    cp_code varchar(10) REFERENCES crm_priority,
+    ctc_agentuscode varchar(20) REFERENCES crm_agent
+);
+CREATE INDEX IF NOT EXISTS crmtickets_date ON crmtickets (tsd_date);
+
+CREATE TABLE IF NOT EXISTS crm_ticket_attachment (
+    id serial PRIMARY KEY,
+    ct_slno integer NOT NULL REFERENCES crmtickets,
+    file_name text NOT NULL
+);
+CREATE INDEX IF NOT EXISTS crm_ticket_attachment_ticket ON crm_ticket_attachment (ct_slno);
