@@ -13,7 +13,10 @@ mkdir -p "$run"
 stop() {
     for pidfile in "$run/fastcgi.pid" "$run/nginx.pid"; do
         if [ -f "$pidfile" ]; then
-            kill "$(cat "$pidfile")" 2>/dev/null || true
+            pid=$(cat "$pidfile")
+            kill "$pid" 2>/dev/null || true
+            # Wait until it has ended, so that a restart finds its port free.
+            while kill -0 "$pid" 2>/dev/null; do sleep 0.2; done
             rm -f "$pidfile"
         fi
     done
