@@ -153,7 +153,7 @@ Partial Class CRM_CRMPrint
                                     sb.AppendLine(pr("TSC_SUBJECT"))
                                 End If
                                 sb.AppendLine("</div>")
-                                sb.AppendLine("<div style:'padding-bottom:2px' >")
+                                sb.AppendLine("<div style='padding-bottom:2px' >")
                                 If Not IsDBNull(pr("TSC_DETAIL")) Then
                                     sb.AppendLine(pr("TSC_DETAIL"))
                                 End If
@@ -220,7 +220,7 @@ Partial Class CRM_CRMPrint
                                     sb.AppendLine(pr("TSC_SUBJECT"))
                                 End If
                                 sb.AppendLine("</div>")
-                                sb.AppendLine("<div style:'padding-bottom:2px' >")
+                                sb.AppendLine("<div style='padding-bottom:2px' >")
                                 If Not IsDBNull(pr("TSC_DETAIL")) Then
                                     sb.AppendLine(pr("TSC_DETAIL"))
                                 End If
@@ -259,8 +259,9 @@ Partial Class CRM_CRMPrint
                         End If
                         ' Remembered after the row is written, so the next row is compared against
                         ' this one's type.
-                        StrTicketType = pr("PFOP_SLNO")
+                        StrTicketType = pr("PFOP_SLNO").ToString
                     Next
+                    sb.AppendLine("</table>")
 
                 End If
             Else
@@ -357,7 +358,7 @@ Partial Class CRM_CRMPrint
                                 sb.AppendLine(pr("TSC_SUBJECT"))
                             End If
                             sb.AppendLine("</div>")
-                            sb.AppendLine("<div style:'padding-bottom:2px' >")
+                            sb.AppendLine("<div style='padding-bottom:2px' >")
                             If Not IsDBNull(pr("TSC_DETAIL")) Then
                                 sb.AppendLine(pr("TSC_DETAIL"))
                             End If
@@ -392,6 +393,7 @@ Partial Class CRM_CRMPrint
                         sb.AppendLine("</td>")
                         sb.AppendLine("</tr>")
                     Next
+                    sb.AppendLine("</table>")
                 End If
             End If
             ' The template shows the dates exactly as they were requested, HTML-encoded, not the
@@ -401,12 +403,11 @@ Partial Class CRM_CRMPrint
             _genfun.ConvertToDate(fdate, frmDt, "dd/MM/yyyy")
             _genfun.ConvertToDate(todate, ToDt, "dd/MM/yyyy")
             StrHtml = StrHtml.Replace("[REPOTITLE]", "Task Summary")
-            StrHtml = StrHtml.Replace("[Details]", sb.ToString())
             ' ProperCase capitalises the first letter of each word of the session user name.
             StrHtml = StrHtml.Replace("[UserName]", StrConv(Session("UserName"), VbStrConv.ProperCase))
-            ' Today carries midnight as its time, so the hh:mm tt part always prints 12:00 AM. The
-            ' whole stamp is upper-cased, which also affects the month abbreviation.
-            StrHtml = StrHtml.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Today, "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
+            ' The whole stamp is upper-cased, which also affects the month abbreviation.
+            StrHtml = StrHtml.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Date.Now, "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
+            StrHtml = StrHtml.Replace("[Details]", sb.ToString())
             ' This is reached only if every step above succeeded. On an exception, PrintAreaDiv
             ' keeps its markup unchanged and no partial report is shown.
             PrintAreaDiv.InnerHtml = StrHtml

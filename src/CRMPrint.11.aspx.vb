@@ -89,7 +89,7 @@ Partial Class CRM_CRMPrint
                     sbPrintRslt.AppendLine("    <td style='width:5%;padding-left:5px' >")
                     sbPrintRslt.AppendLine("  <b> Status</b> ")
                     sbPrintRslt.AppendLine("</td>")
-                    sbPrintRslt.AppendLine("    <td style=width:5%;padding-left:5px' >")
+                    sbPrintRslt.AppendLine("    <td style='width:5%;padding-left:5px' >")
                     sbPrintRslt.AppendLine("  <b>Attachment Count</b> ")
                     sbPrintRslt.AppendLine("</td>")
                     sbPrintRslt.AppendLine("   </tr>")
@@ -130,7 +130,7 @@ Partial Class CRM_CRMPrint
                                 sbPrintRslt.AppendLine("<div style='font-weight: bold;padding-bottom:5px;'>")
                                 If Not IsDBNull(Dr("TSC_SUBJECT")) Then : sbPrintRslt.AppendLine(Dr("TSC_SUBJECT")) : End If
                                 sbPrintRslt.AppendLine("</div>")
-                                sbPrintRslt.AppendLine("<div style:'padding-bottom:2px' >")
+                                sbPrintRslt.AppendLine("<div style='padding-bottom:2px' >")
                                 If Not IsDBNull(Dr("TSC_DETAIL")) Then : sbPrintRslt.AppendLine(Dr("TSC_DETAIL")) : End If
                                 sbPrintRslt.AppendLine("</div>")
                             Else
@@ -176,7 +176,7 @@ Partial Class CRM_CRMPrint
                                 sbPrintRslt.AppendLine("<div style='font-weight: bold;padding-bottom:5px;'>")
                                 If Not IsDBNull(Dr("TSC_SUBJECT")) Then : sbPrintRslt.AppendLine(Dr("TSC_SUBJECT")) : End If
                                 sbPrintRslt.AppendLine("</div>")
-                                sbPrintRslt.AppendLine("<div style:'padding-bottom:2px' >")
+                                sbPrintRslt.AppendLine("<div style='padding-bottom:2px' >")
                                 If Not IsDBNull(Dr("TSC_DETAIL")) Then : sbPrintRslt.AppendLine(Dr("TSC_DETAIL")) : End If
                                 sbPrintRslt.AppendLine("</div>")
                             Else
@@ -206,6 +206,7 @@ Partial Class CRM_CRMPrint
                         prvAgentid = Dr("CTC_AGENTUSCODE").ToString
 
                     Next
+                    sbPrintRslt.AppendLine("</table>")
 
 
                 End If
@@ -261,7 +262,7 @@ Partial Class CRM_CRMPrint
                     sbPrintRslt.AppendLine("    <td style='width:5%;padding-left:5px' >")
                     sbPrintRslt.AppendLine("  <b> Status</b> ")
                     sbPrintRslt.AppendLine("</td>")
-                    sbPrintRslt.AppendLine("    <td style=width:5%;padding-left:5px' >")
+                    sbPrintRslt.AppendLine("    <td style='width:5%;padding-left:5px' >")
                     sbPrintRslt.AppendLine("  <b>Attachment Count</b> ")
                     sbPrintRslt.AppendLine("</td>")
                     sbPrintRslt.AppendLine("   </tr>")
@@ -287,7 +288,7 @@ Partial Class CRM_CRMPrint
                             sbPrintRslt.AppendLine("<div style='font-weight: bold;padding-bottom:5px;'>")
                             If Not IsDBNull(Dr("TSC_SUBJECT")) Then : sbPrintRslt.AppendLine(Dr("TSC_SUBJECT")) : End If
                             sbPrintRslt.AppendLine("</div>")
-                            sbPrintRslt.AppendLine("<div style:'padding-bottom:2px' >")
+                            sbPrintRslt.AppendLine("<div style='padding-bottom:2px' >")
                             If Not IsDBNull(Dr("TSC_DETAIL")) Then : sbPrintRslt.AppendLine(Dr("TSC_DETAIL")) : End If
                             sbPrintRslt.AppendLine("</div>")
                         Else
@@ -312,6 +313,7 @@ Partial Class CRM_CRMPrint
                         sbPrintRslt.AppendLine("</td>")
                         sbPrintRslt.AppendLine("</tr>")
                     Next
+                    sbPrintRslt.AppendLine("</table>")
 
 
                 End If
@@ -324,15 +326,13 @@ Partial Class CRM_CRMPrint
             _genfun.ConvertToDate(todate, dTo, "dd/MM/yyyy")
             ' The same title is used for both the grouped and the single-agent layout.
             sHead = sHead.Replace("[REPOTITLE]", "Agent wise Task")
-            ' [Details] is substituted after the date and title tokens but before [UserName] and
-            ' [PrintedDate]. As a result, those two tokens are also replaced if they appear inside
-            ' ticket text, while the earlier tokens are not. HtmlEncode leaves square brackets
-            ' unchanged.
-            sHead = sHead.Replace("[Details]", sbPrintRslt.ToString)
             sHead = sHead.Replace("[UserName]", Server.HtmlEncode(StrConv(Session("UserName"), VbStrConv.ProperCase)))
-            ' Today() carries no time of day. StrConv Uppercase capitalises the whole formatted
-            ' string, including the month abbreviation.
-            sHead = sHead.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Today(), "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
+            ' StrConv Uppercase capitalises the whole formatted string, including the month
+            ' abbreviation.
+            sHead = sHead.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Date.Now, "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
+            ' [Details] is substituted last, so a placeholder written in ticket text is printed as
+            ' it is. HtmlEncode leaves square brackets unchanged.
+            sHead = sHead.Replace("[Details]", sbPrintRslt.ToString)
             ' InnerHtml takes the string as markup. Any value that reached sHead without passing
             ' through HtmlEncode is rendered as HTML.
             PrintAreaDiv.InnerHtml = sHead

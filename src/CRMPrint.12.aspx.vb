@@ -87,7 +87,7 @@ Partial Public Class CRM_CRMPrint
                     tasksum.AppendLine("    <td style='width:5%;padding-left:5px' >")
                     tasksum.AppendLine("  <b> Status</b> ")
                     tasksum.AppendLine("</td>")
-                    tasksum.AppendLine("    <td style=width:5%;padding-left:5px' >")
+                    tasksum.AppendLine("    <td style='width:5%;padding-left:5px' >")
                     tasksum.AppendLine("  <b>Attachment Count</b> ")
                     tasksum.AppendLine("</td>")
                     tasksum.AppendLine("   </tr>")
@@ -127,7 +127,7 @@ Partial Public Class CRM_CRMPrint
                                 tasksum.AppendLine("<div style='font-weight: bold;padding-bottom:5px;'>")
                                 If Not IsDBNull(dr("TSC_SUBJECT")) Then tasksum.AppendLine(HtmlText(dr("TSC_SUBJECT")))
                                 tasksum.AppendLine("</div>")
-                                tasksum.AppendLine("<div style:'padding-bottom:2px' >")
+                                tasksum.AppendLine("<div style='padding-bottom:2px' >")
                                 If Not IsDBNull(dr("TSC_DETAIL")) Then tasksum.AppendLine(HtmlText(dr("TSC_DETAIL")))
                                 tasksum.AppendLine("</div>")
                             ElseIf Not IsDBNull(dr("TSC_SUBJECT")) Then
@@ -193,7 +193,7 @@ Partial Public Class CRM_CRMPrint
                                 tasksum.AppendLine("<div style='font-weight: bold;padding-bottom:5px;'>")
                                 If Not IsDBNull(dr("TSC_SUBJECT")) Then tasksum.AppendLine(HtmlText(dr("TSC_SUBJECT")))
                                 tasksum.AppendLine("</div>")
-                                tasksum.AppendLine("<div style:'padding-bottom:2px' >")
+                                tasksum.AppendLine("<div style='padding-bottom:2px' >")
                                 If Not IsDBNull(dr("TSC_DETAIL")) Then tasksum.AppendLine(HtmlText(dr("TSC_DETAIL")))
                                 tasksum.AppendLine("</div>")
                             ElseIf Not IsDBNull(dr("TSC_SUBJECT")) Then
@@ -232,6 +232,7 @@ Partial Public Class CRM_CRMPrint
                         End If
                         CRCode = dr("CR_CODE").ToString
                     Next
+                    tasksum.AppendLine("</table>")
                 End If
             Else
                 Dim hosResult As Boolean = Me.HospitalInformationIncReport(template, "P")
@@ -280,7 +281,7 @@ Partial Public Class CRM_CRMPrint
                     tasksum.AppendLine("    <td style='width:5%;padding-left:5px' >")
                     tasksum.AppendLine("  <b> Status</b> ")
                     tasksum.AppendLine("</td>")
-                    tasksum.AppendLine("    <td style=width:5%;padding-left:5px' >")
+                    tasksum.AppendLine("    <td style='width:5%;padding-left:5px' >")
                     tasksum.AppendLine("  <b>Attachment Count</b> ")
                     tasksum.AppendLine("</td>")
                     tasksum.AppendLine("   </tr>")
@@ -315,7 +316,7 @@ Partial Public Class CRM_CRMPrint
                             tasksum.AppendLine("<div style='font-weight: bold;padding-bottom:5px;'>")
                             If Not IsDBNull(dr("TSC_SUBJECT")) Then tasksum.AppendLine(HtmlText(dr("TSC_SUBJECT")))
                             tasksum.AppendLine("</div>")
-                            tasksum.AppendLine("<div style:'padding-bottom:2px' >")
+                            tasksum.AppendLine("<div style='padding-bottom:2px' >")
                             If Not IsDBNull(dr("TSC_DETAIL")) Then tasksum.AppendLine(HtmlText(dr("TSC_DETAIL")))
                             tasksum.AppendLine("</div>")
                         ElseIf Not IsDBNull(dr("TSC_SUBJECT")) Then
@@ -352,6 +353,7 @@ Partial Public Class CRM_CRMPrint
                         tasksum.AppendLine("</td>")
                         tasksum.AppendLine("</tr>")
                     Next
+                    tasksum.AppendLine("</table>")
                 End If
 
             End If
@@ -361,9 +363,9 @@ Partial Public Class CRM_CRMPrint
             _genfun.ConvertToDate(fdate, fdte, "dd/MM/yyyy")
             _genfun.ConvertToDate(todate, todte, "dd/MM/yyyy")
             template = template.Replace("[REPOTITLE]", "Request Type wise Task")
-            template = template.Replace("[Details]", tasksum.ToString)
             template = template.Replace("[UserName]", StrConv(Session("UserName"), VbStrConv.ProperCase))
-            template = template.Replace("[PrintedDate]", StrConv((New GenFunction()).GetDateString(Today, "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
+            template = template.Replace("[PrintedDate]", StrConv((New GenFunction()).GetDateString(Date.Now, "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
+            template = template.Replace("[Details]", tasksum.ToString)
             PrintAreaDiv.InnerHtml = template
 
         Catch ex As Exception

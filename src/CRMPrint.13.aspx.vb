@@ -85,7 +85,7 @@ Partial Class CRM_CRMPrint
                     Strbuild.AppendLine("    <td style='width:5%;padding-left:5px' >")
                     Strbuild.AppendLine("  <b> Status</b> ")
                     Strbuild.AppendLine("</td>")
-                    Strbuild.AppendLine("    <td style=width:5%;padding-left:5px' >")
+                    Strbuild.AppendLine("    <td style='width:5%;padding-left:5px' >")
                     Strbuild.AppendLine("  <b>Attachment Count</b> ")
                     Strbuild.AppendLine("</td>")
                     Strbuild.AppendLine("   </tr>")
@@ -128,7 +128,7 @@ Partial Class CRM_CRMPrint
                                 End If
 
                                 Strbuild.AppendLine("</div>")
-                                Strbuild.AppendLine("<div style:'padding-bottom:2px' >")
+                                Strbuild.AppendLine("<div style='padding-bottom:2px' >")
                                 If IsDBNull(R1("TSC_DETAIL")) = False Then
                                     Strbuild.AppendLine(HtmlText(R1("TSC_DETAIL")))
                                 End If
@@ -198,7 +198,7 @@ Partial Class CRM_CRMPrint
                                 End If
 
                                 Strbuild.AppendLine("</div>")
-                                Strbuild.AppendLine("<div style:'padding-bottom:2px' >")
+                                Strbuild.AppendLine("<div style='padding-bottom:2px' >")
                                 If IsDBNull(R1("TSC_DETAIL")) = False Then
                                     Strbuild.AppendLine(HtmlText(R1("TSC_DETAIL")))
                                 End If
@@ -241,6 +241,7 @@ Partial Class CRM_CRMPrint
 
                         PatientCode = R1("CP_CODE").ToString()
                     Next
+                    Strbuild.AppendLine("</table>")
                 End If
             Else
 
@@ -290,7 +291,7 @@ Partial Class CRM_CRMPrint
                     Strbuild.AppendLine("    <td style='width:5%;padding-left:5px' >")
                     Strbuild.AppendLine("  <b> Status</b> ")
                     Strbuild.AppendLine("</td>")
-                    Strbuild.AppendLine("    <td style=width:5%;padding-left:5px' >")
+                    Strbuild.AppendLine("    <td style='width:5%;padding-left:5px' >")
                     Strbuild.AppendLine("  <b>Attachment Count</b> ")
                     Strbuild.AppendLine("</td>")
                     Strbuild.AppendLine("   </tr>")
@@ -328,7 +329,7 @@ Partial Class CRM_CRMPrint
                             End If
 
                             Strbuild.AppendLine("</div>")
-                            Strbuild.AppendLine("<div style:'padding-bottom:2px' >")
+                            Strbuild.AppendLine("<div style='padding-bottom:2px' >")
                             If IsDBNull(R1("TSC_DETAIL")) = False Then
                                 Strbuild.AppendLine(HtmlText(R1("TSC_DETAIL")))
                             End If
@@ -369,6 +370,7 @@ Partial Class CRM_CRMPrint
                         Strbuild.AppendLine("</tr>")
 
                     Next
+                    Strbuild.AppendLine("</table>")
 
                 End If
             End If
@@ -378,9 +380,9 @@ Partial Class CRM_CRMPrint
             _genfun.ConvertToDate(fdate, frdate, "dd/MM/yyyy")
             _genfun.ConvertToDate(todate, ftodate, "dd/MM/yyyy")
             html = html.Replace("[REPOTITLE]", "Priority wise Task")
-            html = html.Replace("[Details]", Strbuild.ToString())
             html = html.Replace("[UserName]", HtmlText(StrConv(Session("UserName"), vbProperCase)))
-            html = html.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Today, "dd-MMM-yyyy hh:mm tt"), vbUpperCase))
+            html = html.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Date.Now, "dd-MMM-yyyy hh:mm tt"), vbUpperCase))
+            html = html.Replace("[Details]", Strbuild.ToString())
             PrintAreaDiv.InnerHtml = html
         Catch ex As Exception
             _genfun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")

@@ -87,16 +87,16 @@ Partial Class CRM_CRMPrint
             all_bill = cr.GetPatientWiseItemAnalysis(fdate1, tdate1, strPatientId, Session("HoCode"))
             slno = 1
             Dim intVisitCount As Integer = 0
-            Dim intConsultCount As Integer = 0
+            Dim intConsultCount As Double = 0
             Dim intpharmCount As Integer = 0
-            Dim inttotalVtime As Integer = 0
-            Dim inttotalctime As Integer = 0
+            Dim inttotalVtime As Double = 0
+            Dim inttotalctime As Double = 0
             Dim inttotalbtime As Integer = 0
             Dim dblttWaitTime As Double
             Dim dblAvgWaitTime As Double = 0
             Dim IsAvail As Boolean = False
             Dim IsQueue As Boolean = False
-            Dim intV As Integer = 0
+            Dim intV As Double = 0
             Dim inttotalV As Double = 0
             Dim strqueueFCount As Integer = 0
             Dim intQueueACount As Double = 0
@@ -202,9 +202,9 @@ Partial Class CRM_CRMPrint
                     ' row always counts as a change, because the previous date starts at its
                     ' default value.
                     If _genfun.GetDateString(strVSDDate, "dd/MM/yyyy") <> _genfun.GetDateString(strPreviousDate, "dd/MM/yyyy") Then
-                        ' The closing day's average row is written only when its total wait is
-                        ' non-zero. The day counters are cleared inside this same branch.
-                        If dblttWaitTime <> 0 Then
+                        ' The closing day's average row is written only when the day printed a
+                        ' visit. The day counters are cleared inside this same branch.
+                        If intVisitCount > 0 Then
                             ' The average row has an empty serial cell, the label under the
                             ' patient ID column and six empty cells. This puts the three averages
                             ' under columns E, F and G of the eleven-column header.
@@ -228,7 +228,7 @@ Partial Class CRM_CRMPrint
                             ssb.AppendLine("</td>")
                             If intVisitCount > 0 Then
                                 If inttotalVtime > 0 Then
-                                    intV = CInt(inttotalVtime / intVisitCount)
+                                    intV = inttotalVtime / intVisitCount
                                     ssb.AppendLine("<td style='text-align: left;font-size:13px;'>")
                                     ssb.AppendLine(ComputeTime(intV, IsDateDiff))
                                     ssb.AppendLine("</td>")
@@ -238,7 +238,7 @@ Partial Class CRM_CRMPrint
                                     ssb.AppendLine("</td>")
                                 End If
                                 If inttotalctime > 0 Then
-                                    intConsultCount = CInt(inttotalctime / intVisitCount)
+                                    intConsultCount = inttotalctime / intVisitCount
                                     ssb.AppendLine("<td style='text-align: left;font-size:13px;'>")
                                     ssb.AppendLine(ComputeTime(intConsultCount, IsDateDiff))
                                     ssb.AppendLine("</td>")
@@ -463,7 +463,8 @@ Partial Class CRM_CRMPrint
                         End If
 
                         ' If the consultation comes before the visit time, or the outcome comes
-                        ' before the consultation, G takes whichever single leg is still valid.
+                        ' before the consultation, G takes whichever single leg is still valid,
+                        ' or 0.00 when neither is.
                         ' That same leg is what gets added to the day totals.
                         If strQueueStartDate < strVSDTime Or strOutComeTime < strQueueStartDate Then
                             If strOutComeTime >= strQueueStartDate And strCurrentBilldate <> "" Then
@@ -480,6 +481,10 @@ Partial Class CRM_CRMPrint
                                 inttotalV = inttotalV + strQueueStartDate.Subtract(strVSDTime).TotalHours
                                 ssb.AppendLine("<td style='font-size:13px;text-align: left;'>")
                                 ssb.AppendLine(strQueueWaitTime)
+                                ssb.AppendLine("</td>")
+                            Else
+                                ssb.AppendLine("<td style='font-size:13px;text-align: left;'>")
+                                ssb.AppendLine("0.00")
                                 ssb.AppendLine("</td>")
                             End If
                         Else
@@ -536,7 +541,7 @@ Partial Class CRM_CRMPrint
                     ssb.AppendLine("<td style='text-align: left;font-size:13px;'>")
                     ssb.AppendLine("</td>")
                     If inttotalVtime > 0 Then
-                        intV = CInt(inttotalVtime / intVisitCount)
+                        intV = inttotalVtime / intVisitCount
                         ssb.AppendLine("<td style='font-size:13px;text-align: left;'>")
                         ssb.AppendLine(ComputeTime(intV, IsDateDiff))
                         ssb.AppendLine("</td>")
@@ -546,7 +551,7 @@ Partial Class CRM_CRMPrint
                         ssb.AppendLine("</td>")
                     End If
                     If inttotalctime > 0 Then
-                        intConsultCount = CInt(inttotalctime / intVisitCount)
+                        intConsultCount = inttotalctime / intVisitCount
                         ssb.AppendLine("<td style='font-size:13px;text-align: left;'>")
                         ssb.AppendLine(ComputeTime(intConsultCount, IsDateDiff))
                         ssb.AppendLine("</td>")
@@ -567,7 +572,7 @@ Partial Class CRM_CRMPrint
                     End If
                     ssb.AppendLine("</tr>")
                 End If
-
+                ssb.AppendLine("</table>")
             End If
             ' Patient fields are HTML-encoded here. [Details] receives the table markup as built,
             ' whose patient ID and name cells were already encoded.

@@ -190,9 +190,9 @@ Partial Class CRM_CRMPrint
                     If billflagset Then
                         slno = slno + 1
                         ' This writes the previous group's subtotal just before a new group
-                        ' starts. On the first row total is still 0, whose text "0" is one
-                        ' character long, so no subtotal row comes before the first group.
-                        If total.ToString.Trim.Length > 1 Then
+                        ' starts. On the first row total is still 0, so no subtotal row comes
+                        ' before the first group.
+                        If total <> 0 Then
                             sb.AppendLine("<tr style='height:10px;'><td colspan='14'><hr/>")
                             sb.AppendLine("</td></tr>")
                             ' The subtotal row spans 10 columns, then puts the label under Rate
@@ -203,7 +203,7 @@ Partial Class CRM_CRMPrint
                             sb.AppendLine("<b>Total Amount : </b>")
                             sb.AppendLine("</td>")
                             sb.AppendLine("<td style='float:right;'>")
-                            If total.ToString.Trim.Length > 1 Then
+                            If total <> 0 Then
                                 sb.AppendLine("<b>" & ReFormatDecimal(total) & "</b>")
                             End If
                             sb.AppendLine("</td>")
@@ -302,12 +302,12 @@ Partial Class CRM_CRMPrint
                 sb.AppendLine("</td></tr>")
                 sb.AppendLine("<tr style='height:10px;'><td colspan='10'>")
                 sb.AppendLine("<td>")
-                If total.ToString <> "0.0" Then
+                If total <> 0 Then
                     sb.AppendLine("<b>Total Amount : </b>")
                 End If
                 sb.AppendLine("</td>")
                 sb.AppendLine("<td style='float:right;'>")
-                If total.ToString <> "0.0" Then
+                If total <> 0 Then
                     sb.AppendLine("<b>" & ReFormatDecimal(total) & "</b>")
                 End If
                 sb.AppendLine("</td>")

@@ -165,7 +165,7 @@ Partial Class CRM_CRMPrint
 
                             strsub.AppendLine("</div>")
 
-                            strsub.AppendLine("<div style:'padding-bottom:2px' >")
+                            strsub.AppendLine("<div style='padding-bottom:2px' >")
                             If Not IsDBNull(_rowTick.Item("TSC_DETAIL")) Then
                                 strsub.AppendLine(HtmlText(_rowTick.Item("TSC_DETAIL")))
                             End If
@@ -241,7 +241,7 @@ Partial Class CRM_CRMPrint
 
                             strsub.AppendLine("</div>")
 
-                            strsub.AppendLine("<div style:'padding-bottom:2px' >")
+                            strsub.AppendLine("<div style='padding-bottom:2px' >")
                             If Not IsDBNull(_rowTick.Item("TSC_DETAIL")) Then
                                 strsub.AppendLine(HtmlText(_rowTick.Item("TSC_DETAIL")))
                             End If
@@ -302,10 +302,10 @@ Partial Class CRM_CRMPrint
             _genfun.ConvertToDate(fdate, sttDate, "dd/MM/yyyy")
             _genfun.ConvertToDate(todate, endDate, "dd/MM/yyyy")
             _report_html = _report_html.Replace("[REPOTITLE]", "Task Summary")
-            _report_html = _report_html.Replace("[Details]", strsub.ToString())
             ' ProperCase capitalises the first letter of each word and lowercases the rest.
             _report_html = _report_html.Replace("[UserName]", HtmlText(StrConv(Session("UserName"), VbStrConv.ProperCase)))
-            _report_html = _report_html.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Today, "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
+            _report_html = _report_html.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Date.Now, "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
+            _report_html = _report_html.Replace("[Details]", strsub.ToString())
 
             PrintAreaDiv.InnerHtml = _report_html
         Catch ex As Exception
@@ -386,7 +386,7 @@ Partial Class CRM_CRMPrint
                 strsub.AppendLine("  <b> Nature of Issue</b> ")
                 strsub.AppendLine("</td>")
 
-                strsub.AppendLine("    <td style='width6%;padding-left:7px' >")
+                strsub.AppendLine("    <td style='width:6%;padding-left:7px' >")
                 strsub.AppendLine("  <b> Status</b> ")
                 strsub.AppendLine("</td>")
 
@@ -432,7 +432,7 @@ Partial Class CRM_CRMPrint
 
                         strsub.AppendLine("</div>")
 
-                        strsub.AppendLine("<div style:'padding-bottom:2px;text-align:justify' >")
+                        strsub.AppendLine("<div style='padding-bottom:2px;text-align:justify' >")
                         If Not IsDBNull(DtTickets.Rows(i).Item("TSC_DETAIL")) Then
                             strsub.AppendLine(HtmlText(DtTickets.Rows(i).Item("TSC_DETAIL")))
                         End If
@@ -488,9 +488,9 @@ Partial Class CRM_CRMPrint
             _genfun.ConvertToDate(fdate, sttDate, "dd/MM/yyyy")
             _genfun.ConvertToDate(todate, endDate, "dd/MM/yyyy")
             _report_html = _report_html.Replace("[REPOTITLE]", "Daily Task")
-            _report_html = _report_html.Replace("[Details]", strsub.ToString())
             _report_html = _report_html.Replace("[UserName]", HtmlText(StrConv(Session("UserName"), VbStrConv.ProperCase)))
-            _report_html = _report_html.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Today, "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
+            _report_html = _report_html.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Date.Now, "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
+            _report_html = _report_html.Replace("[Details]", strsub.ToString())
 
             PrintAreaDiv.InnerHtml = _report_html
         Catch ex As Exception

@@ -81,7 +81,7 @@ Partial Class CRM_CRMPrint
 
                     For Each dr As DataRow In dt.Rows
 
-                        If TskId <> dr("TSC_ID") Then
+                        If TskId <> dr("TSC_ID").ToString Then
                             sbTask.AppendLine("<tr style='font-weight:bold' >")
                             If Not IsDBNull(dr("TSC_STATUS")) Then
                                 sbTask.AppendLine("<td Style='text-align: left;padding:5px 0px 5px 5px; background-color: #F5EEE3;' colspan='9'><h3>Ticket Status : " & HtmlText(dr("TSC_STATUS")) & "</h3></td>")
@@ -117,7 +117,7 @@ Partial Class CRM_CRMPrint
                                     sbTask.AppendLine(HtmlText(dr("TSC_SUBJECT")))
                                 End If
                                 sbTask.AppendLine("</div>")
-                                sbTask.AppendLine("<div style:'padding-bottom:2px'>")
+                                sbTask.AppendLine("<div style='padding-bottom:2px'>")
                                 If Not IsDBNull(dr("TSC_DETAIL")) Then
                                     sbTask.AppendLine(HtmlText(dr("TSC_DETAIL")))
                                 End If
@@ -183,7 +183,7 @@ Partial Class CRM_CRMPrint
                                     sbTask.AppendLine(HtmlText(dr("TSC_SUBJECT")))
                                 End If
                                 sbTask.AppendLine("</div>")
-                                sbTask.AppendLine("<div style:'padding-bottom:2px' >")
+                                sbTask.AppendLine("<div style='padding-bottom:2px' >")
 
                                 If Not IsDBNull(dr("TSC_DETAIL")) Then
                                     sbTask.AppendLine(HtmlText(dr("TSC_DETAIL")))
@@ -219,8 +219,9 @@ Partial Class CRM_CRMPrint
                             sbTask.AppendLine("</td>")
                             sbTask.AppendLine("</tr>")
                         End If
-                        TskId = dr("TSC_ID")
+                        TskId = dr("TSC_ID").ToString
                     Next
+                    sbTask.AppendLine("</table>")
                 End If
             Else
                 Searchstr = "AND CRMTICKETS.TSC_ID ='" & Replace(Request("ddlValue"), "'", "''") & "' "
@@ -304,7 +305,7 @@ Partial Class CRM_CRMPrint
                                 sbTask.AppendLine(HtmlText(dr("TSC_SUBJECT")))
                             End If
                             sbTask.AppendLine("</div>")
-                            sbTask.AppendLine("<div style:'padding-bottom:2px' >")
+                            sbTask.AppendLine("<div style='padding-bottom:2px' >")
                             If Not IsDBNull(dr("TSC_DETAIL")) Then
                                 sbTask.AppendLine(HtmlText(dr("TSC_DETAIL")))
                             End If
@@ -341,6 +342,7 @@ Partial Class CRM_CRMPrint
                         sbTask.AppendLine("</tr>")
                         TskId = dr("TSC_STATUS")
                     Next
+                    sbTask.AppendLine("</table>")
                 End If
             End If
             PrintStringTemplate = PrintStringTemplate.Replace("[FromDate]", HtmlText(fdate))
@@ -349,9 +351,9 @@ Partial Class CRM_CRMPrint
             _genfun.ConvertToDate(todate, ValueDate, "dd/MM/yyyy")
 
             PrintStringTemplate = PrintStringTemplate.Replace("[REPOTITLE]", "Status Wise")
-            PrintStringTemplate = PrintStringTemplate.Replace("[Details]", sbTask.ToString())
             PrintStringTemplate = PrintStringTemplate.Replace("[UserName]", HtmlText(StrConv(Session("UserName"), vbProperCase)))
-            PrintStringTemplate = PrintStringTemplate.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Today, "dd-MMM-yyyy hh:mm tt"), vbUpperCase))
+            PrintStringTemplate = PrintStringTemplate.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Date.Now, "dd-MMM-yyyy hh:mm tt"), vbUpperCase))
+            PrintStringTemplate = PrintStringTemplate.Replace("[Details]", sbTask.ToString())
             PrintAreaDiv.InnerHtml = PrintStringTemplate
         Catch ex As Exception
             _genfun.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl, ex)

@@ -132,7 +132,7 @@ Partial Class CRM_CRMPrint : Inherits System.Web.UI.Page
                                     strbuild.AppendLine(HtmlText(dr("TSC_SUBJECT")))
                                 End If
                                 strbuild.AppendLine("</div>")
-                                strbuild.AppendLine("<div style:'padding-bottom:2px' >")
+                                strbuild.AppendLine("<div style='padding-bottom:2px' >")
                                 If Not IsDBNull(dr("TSC_DETAIL")) Then
                                     strbuild.AppendLine(HtmlText(dr("TSC_DETAIL")))
                                 End If
@@ -195,7 +195,7 @@ Partial Class CRM_CRMPrint : Inherits System.Web.UI.Page
                                     strbuild.AppendLine(HtmlText(dr("TSC_SUBJECT")))
                                 End If
                                 strbuild.AppendLine("</div>")
-                                strbuild.AppendLine("<div style:'padding-bottom:2px' >")
+                                strbuild.AppendLine("<div style='padding-bottom:2px' >")
                                 If Not IsDBNull(dr("TSC_DETAIL")) Then
                                     strbuild.AppendLine(HtmlText(dr("TSC_DETAIL")))
                                 End If
@@ -229,8 +229,9 @@ Partial Class CRM_CRMPrint : Inherits System.Web.UI.Page
                             strbuild.AppendLine("</tr>")
                         End If
 
-                        groupcodestr = dr("GR_CODE")
+                        groupcodestr = dr("GR_CODE").ToString
                     Next
+                    strbuild.AppendLine("</table>")
                 End If
 
 
@@ -317,7 +318,7 @@ Partial Class CRM_CRMPrint : Inherits System.Web.UI.Page
                                 strbuild.AppendLine(HtmlText(dr("TSC_SUBJECT")))
                             End If
                             strbuild.AppendLine("</div>")
-                            strbuild.AppendLine("<div style:'padding-bottom:2px' >")
+                            strbuild.AppendLine("<div style='padding-bottom:2px' >")
                             If Not IsDBNull(dr("TSC_DETAIL")) Then
                                 strbuild.AppendLine(HtmlText(dr("TSC_DETAIL")))
                             End If
@@ -351,6 +352,7 @@ Partial Class CRM_CRMPrint : Inherits System.Web.UI.Page
                         strbuild.AppendLine("</tr>")
 
                     Next
+                    strbuild.AppendLine("</table>")
 
                 End If
 
@@ -361,9 +363,9 @@ Partial Class CRM_CRMPrint : Inherits System.Web.UI.Page
             _genfun.ConvertToDate(fdate, fd, "dd/MM/yyyy")
             _genfun.ConvertToDate(todate, td, "dd/MM/yyyy")
             prnthtm = prnthtm.Replace("[REPOTITLE]", "Department wise Tasks")
-            prnthtm = prnthtm.Replace("[Details]", strbuild.ToString)
             prnthtm = prnthtm.Replace("[UserName]", HtmlText(StrConv(Session("UserName"), vbProperCase)))
-            prnthtm = prnthtm.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Today(), "dd-MMM-yyyy hh:mm tt"), vbUpperCase))
+            prnthtm = prnthtm.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Date.Now, "dd-MMM-yyyy hh:mm tt"), vbUpperCase))
+            prnthtm = prnthtm.Replace("[Details]", strbuild.ToString)
             PrintAreaDiv.InnerHtml = prnthtm
         Catch ex As Exception
             _genfun.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl, ex, "", "")

@@ -86,7 +86,7 @@ Partial Public Class CRM_CRMPrint
                         If _SG_CODE <> oRowx("SG_CODE").ToString Then
                             strHtml.AppendLine("<tr style='font-weight:bold' >")
 
-                            If Not IsDBNull(oRowx("GRC_DESC")) Then
+                            If Not IsDBNull(oRowx("SGC_DESC")) Then
                                 strHtml.AppendLine("<td Style='text-align: left;padding:5px 0px 5px 5px; background-color: #F5EEE3;' colspan='9'><h3>Group: " & HtmlText(oRowx("SGC_DESC")) & "</h3></td>")
 
                             End If
@@ -122,9 +122,9 @@ Partial Public Class CRM_CRMPrint
                                     strHtml.AppendLine(HtmlText(oRowx("TSC_SUBJECT")))
                                 End If
                                 strHtml.AppendLine("</div>")
-                                strHtml.AppendLine("<div style:'padding-bottom:2px' >")
+                                strHtml.AppendLine("<div style='padding-bottom:2px' >")
                                 If Not IsDBNull(oRowx("TSC_DETAIL")) Then
-                                    strHtml.AppendLine(oRowx("TSC_DETAIL"))
+                                    strHtml.AppendLine(HtmlText(oRowx("TSC_DETAIL")))
                                 End If
                                 strHtml.AppendLine("</div>")
                             ElseIf Not IsDBNull(oRowx("TSC_SUBJECT")) Then
@@ -184,9 +184,9 @@ Partial Public Class CRM_CRMPrint
                                     strHtml.AppendLine(HtmlText(oRowx("TSC_SUBJECT")))
                                 End If
                                 strHtml.AppendLine("</div>")
-                                strHtml.AppendLine("<div style:'padding-bottom:2px' >")
+                                strHtml.AppendLine("<div style='padding-bottom:2px' >")
                                 If Not IsDBNull(oRowx("TSC_DETAIL")) Then
-                                    strHtml.AppendLine(oRowx("TSC_DETAIL"))
+                                    strHtml.AppendLine(HtmlText(oRowx("TSC_DETAIL")))
                                 End If
                                 strHtml.AppendLine("</div>")
                             ElseIf Not IsDBNull(oRowx("TSC_SUBJECT")) Then
@@ -216,8 +216,9 @@ Partial Public Class CRM_CRMPrint
                             strHtml.AppendLine("</td>")
                             strHtml.AppendLine("</tr>")
                         End If
-                        _SG_CODE = oRowx("SG_CODE")
+                        _SG_CODE = oRowx("SG_CODE").ToString
                     Next
+                    strHtml.AppendLine("</table>")
                 End If
             Else
                 filter = "AND CRMTICKETS.SG_CODE ='" & Replace(Request("ddlValue"), "'", "''") & "' "
@@ -301,9 +302,9 @@ Partial Public Class CRM_CRMPrint
                                 strHtml.AppendLine(HtmlText(oRowx("TSC_SUBJECT")))
                             End If
                             strHtml.AppendLine("</div>")
-                            strHtml.AppendLine("<div style:'padding-bottom:2px' >")
+                            strHtml.AppendLine("<div style='padding-bottom:2px' >")
                             If Not IsDBNull(oRowx("TSC_DETAIL")) Then
-                                strHtml.AppendLine(oRowx("TSC_DETAIL"))
+                                strHtml.AppendLine(HtmlText(oRowx("TSC_DETAIL")))
                             End If
                             strHtml.AppendLine("</div>")
                         ElseIf Not IsDBNull(oRowx("TSC_SUBJECT")) Then
@@ -334,6 +335,7 @@ Partial Public Class CRM_CRMPrint
                         strHtml.AppendLine("</tr>")
 
                     Next
+                    strHtml.AppendLine("</table>")
                 End If
             End If
 
@@ -342,9 +344,9 @@ Partial Public Class CRM_CRMPrint
             _genfun.ConvertToDate(fdate, _fromDate, "dd/MM/yyyy")
             _genfun.ConvertToDate(todate, _toDate, "dd/MM/yyyy")
             htmlstring = htmlstring.Replace("[REPOTITLE]", "Group wise Tasks")
-            htmlstring = htmlstring.Replace("[Details]", strHtml.ToString)
             htmlstring = htmlstring.Replace("[UserName]", StrConv(Session("UserName"), VbStrConv.ProperCase))
-            htmlstring = htmlstring.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Today, "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
+            htmlstring = htmlstring.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Date.Now, "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
+            htmlstring = htmlstring.Replace("[Details]", strHtml.ToString)
             PrintAreaDiv.InnerHtml = htmlstring
 
         Catch ex As Exception

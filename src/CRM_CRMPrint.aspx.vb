@@ -150,6 +150,8 @@ Partial Class CRM_CRMPrint
                         End If
                         If Not IsDBNull(dtrow("PDC_DESC")) Then
                             sbInsurance.AppendLine("<td style='text-align: left;font-size:13px;''>" & Server.HtmlEncode(Convert.ToString(dtrow("PDC_DESC"))) & "</td>")
+                        Else
+                            sbInsurance.AppendLine("<td style='text-align: left;font-size:13px;' ></td>")
                         End If
 
                         If Not IsDBNull(dtrow("APPRDATE")) Then
@@ -190,6 +192,8 @@ Partial Class CRM_CRMPrint
                         End If
                         If Not IsDBNull(dtrow("PDC_DESC")) Then
                             sbInsurance.AppendLine("<td style='text-align: left;font-size:13px;'>" & Server.HtmlEncode(Convert.ToString(dtrow("PDC_DESC"))) & "</td>")
+                        Else
+                            sbInsurance.AppendLine("<td style='text-align: left;font-size:13px;' ></td>")
                         End If
 
                         If Not IsDBNull(dtrow("APPRDATE")) Then
@@ -216,6 +220,7 @@ Partial Class CRM_CRMPrint
                     ' one's package.
                     PRVPKGCODE = PKGCODE1
                 Next
+                sbInsurance.AppendLine("</table>")
             End If
 
             ' Every patient value is HTML-encoded before substitution. [Details] goes in unencoded
@@ -231,7 +236,7 @@ Partial Class CRM_CRMPrint
             htmlPrint = htmlPrint.Replace("[REPOTITLE]", "Insurance Approval Details")
             htmlPrint = htmlPrint.Replace("[Details]", sbInsurance.ToString())
             htmlPrint = htmlPrint.Replace("[UserName]", Server.HtmlEncode(StrConv(Session("UserName"), VbStrConv.ProperCase)))
-            htmlPrint = htmlPrint.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Today(), "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
+            htmlPrint = htmlPrint.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Date.Now, "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
 
             ' The two script calls below show the parent page and hide its loading indicator. They
             ' run only when the report was built; on failure the Catch block shows an error
@@ -254,8 +259,8 @@ Partial Class CRM_CRMPrint
     ''' <summary>
     ''' Builds the patient insurance policy report into PrintAreaDiv. The header comes from
     ''' Session("CRMPtno"), but the policy rows come from the ptno argument, so callers must pass
-    ''' the same patient number for the two to match. Exceptions are only logged: no error is shown
-    ''' to the client, and the parent page's loading state is not changed.
+    ''' the same patient number for the two to match. An exception is logged, and the client is
+    ''' shown a "Print Failed" error; the parent page's loading state is not changed.
     ''' </summary>
     Sub PatientInsuranceInfo(ByVal ptno As String)
         Try
@@ -272,7 +277,7 @@ Partial Class CRM_CRMPrint
             Dim CrmPtno As String = Session("CRMPtno")
 
             ' Trim is called on the session value, so a missing value raises an exception, which
-            ' is only logged.
+            ' the Catch block logs and reports.
             If CrmPtno.Trim.Length > 0 Then
                 dtptdtls = CrmBLL.GetPatientDetails(CrmPtno)
                 ' The last returned row fills ptinfo, as in GetInsuranceApproval.
@@ -354,12 +359,13 @@ Partial Class CRM_CRMPrint
             ' appended.
             htmlPrint = htmlPrint.Replace("[Details]", sbInsurance.ToString())
             htmlPrint = htmlPrint.Replace("[UserName]", Server.HtmlEncode(StrConv(Session("UserName"), VbStrConv.ProperCase)))
-            htmlPrint = htmlPrint.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Today(), "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
+            htmlPrint = htmlPrint.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Date.Now, "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
 
             PrintAreaDiv.InnerHtml = htmlPrint
 
         Catch ex As Exception
             _genfun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            _genfun.RunScript(Me, "ShowError('Error','Print Failed ');", True)
         End Try
     End Sub
 

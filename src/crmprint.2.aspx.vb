@@ -259,6 +259,7 @@ Partial Class CRM_CRMPrint
 
                     _sb.AppendLine("</tr>")
                 Next
+                _sb.AppendLine("</table>")
             End If
 
             strpraway = strpraway.Replace("[PatientID]", Server.HtmlEncode(_crm.PtId))

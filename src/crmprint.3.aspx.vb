@@ -302,21 +302,23 @@ Partial Class CRM_CRMPrint
                 Next
                 sb.AppendLine("</tbody>")
                 sb.AppendLine("</table>")
-                Html = Html.Replace("[PatientID]", Server.HtmlEncode(_patient.PtId))
-                Html = Html.Replace("[PatientName]", Server.HtmlEncode(_patient.PtName))
-                Html = Html.Replace("[Gender]", Server.HtmlEncode(_patient.PtGender))
-                Html = Html.Replace("[DOB]", Server.HtmlEncode(_patient.PtDob))
-                Html = Html.Replace("[Address]", Server.HtmlEncode(_patient.PtAddress))
-                Html = Html.Replace("[Mobile]", Server.HtmlEncode(_patient.PtMobile))
-                Html = Html.Replace("[AGE]", Server.HtmlEncode(_patient.PtAge))
-                Html = Html.Replace("[Details]", sb.ToString)
-                Html = Html.Replace("[UserName]", Server.HtmlEncode(StrConv(Session("UserName"), VbStrConv.ProperCase)))
-                ' This report prints the date without a time.
-                Html = Html.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Date.Now, "dd-MMM-yyyy"), VbStrConv.Uppercase))
-                PrintAreaDiv.InnerHtml = Html
-                _genfun.RunScript(Me, "window.parent.$('#DivMainPage').css('display','');", True)
-                _genfun.RunScript(Me, "window.parent.$('#divPageLoad').css('display','none');", True)
+            Else
+                Html = Html.Replace("[Details]", "<h3 style='text-align:center;'>No Data Found!</h3>")
             End If
+            Html = Html.Replace("[PatientID]", Server.HtmlEncode(_patient.PtId))
+            Html = Html.Replace("[PatientName]", Server.HtmlEncode(_patient.PtName))
+            Html = Html.Replace("[Gender]", Server.HtmlEncode(_patient.PtGender))
+            Html = Html.Replace("[DOB]", Server.HtmlEncode(_patient.PtDob))
+            Html = Html.Replace("[Address]", Server.HtmlEncode(_patient.PtAddress))
+            Html = Html.Replace("[Mobile]", Server.HtmlEncode(_patient.PtMobile))
+            Html = Html.Replace("[AGE]", Server.HtmlEncode(_patient.PtAge))
+            Html = Html.Replace("[Details]", sb.ToString)
+            Html = Html.Replace("[UserName]", Server.HtmlEncode(StrConv(Session("UserName"), VbStrConv.ProperCase)))
+            ' This report prints the date without a time.
+            Html = Html.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Date.Now, "dd-MMM-yyyy"), VbStrConv.Uppercase))
+            PrintAreaDiv.InnerHtml = Html
+            _genfun.RunScript(Me, "window.parent.$('#DivMainPage').css('display','');", True)
+            _genfun.RunScript(Me, "window.parent.$('#divPageLoad').css('display','none');", True)
 
 
         Catch ex As Exception

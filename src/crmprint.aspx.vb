@@ -137,7 +137,7 @@ Partial Public Class CRM_CRMPrint
                     tabledata.AppendLine("<td style='text-align:Left;'>" & If(IsDBNull(dr("BMD_DATE")) = False, _genfun.GetDateString(dr("BMD_DATE"), "dd/MM/yyyy"), "") & "</td>")
                     tabledata.AppendLine("<td style='text-align:Left;'>" & If(IsDBNull(dr("TSD_SMPACCEPTEDDT")) = False, _genfun.GetDateString(dr("TSD_SMPACCEPTEDDT"), "dd/MM/yyyy"), "") & "</td>")
 
-                    tabledata.AppendLine("<td style='text-align:Left;'>" & If(IsDBNull(dr("TSD_ENTDATE")) = False, _genfun.GetDateString(dr("TSD_ENTDATE"), "dd/MM/yyyy"), "") & "</th>")
+                    tabledata.AppendLine("<td style='text-align:Left;'>" & If(IsDBNull(dr("TSD_ENTDATE")) = False, _genfun.GetDateString(dr("TSD_ENTDATE"), "dd/MM/yyyy"), "") & "</td>")
                     tabledata.AppendLine("<td style='text-align:Left;'>" & If(IsDBNull(dr("TSD_CHECKDATE")) = False, _genfun.GetDateString(dr("TSD_CHECKDATE"), "dd/MM/yyyy"), "") & "</td>")
                     tabledata.AppendLine("<td style='text-align:Left;'>" & If(IsDBNull(dr("DELIVERYDate")) = False, _genfun.GetDateString(dr("DELIVERYDate"), "dd/MM/yyyy"), "") & "</td>")
                     If IsDBNull(dr("DELIVERYDate")) = False Then
@@ -163,12 +163,13 @@ Partial Public Class CRM_CRMPrint
             strHTML = strHTML.Replace("  [REPOTITLE]", "Labortory TAT(Turn Around Time)")
             strHTML = strHTML.Replace("[Details]", tabledata.ToString)
             strHTML = strHTML.Replace("[UserName]", StrConv(CType(Session("UserName"), String), VbStrConv.ProperCase))
-            strHTML = strHTML.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Today(), "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
+            strHTML = strHTML.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Date.Now, "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
             PrintAreaDiv.InnerHtml = strHTML
 
 
         Catch ex As Exception
             _genfun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            _genfun.RunScript(Me, "ShowError('Error','Print Failed ');", True)
         End Try
 
     End Sub
@@ -275,7 +276,7 @@ Partial Public Class CRM_CRMPrint
                     tabledata.AppendLine("</tr>")
 
                 Next
-
+                tabledata.AppendLine("</table>")
 
             End If
             strHTML = strHTML.Replace("[PatientID]", crmpatientinfo.PtId)

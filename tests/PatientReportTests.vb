@@ -9,7 +9,8 @@ Public Class PatientReportTests
         Sql("INSERT INTO visit (vs_no, pt_no, ho_code, visit_time, doctor_salutation, doctor_name, speciality, visit_type) VALUES" &
             " ('T-VISIT-1', 'T-VISIT', 'H1', '2026-12-01 09:10', 'dr', 'ANNA LEE', 'CARDIOLOGY', 'NEW')," &
             " ('T-VISIT-2', 'T-VISIT', 'H1', '2026-12-05 10:00', 'dr', 'BOB KING', 'GENERAL MEDICINE', 'REVIEW')")
-        Dim shown As String = Text(Report(Print(SignIn("UserName=jane doe&HoCode=H1&CRMPtno=T-VISIT"), "Page=PatientVisit")))
+        Dim html As String = Report(Print(SignIn("UserName=jane doe&HoCode=H1&CRMPtno=T-VISIT"), "Page=PatientVisit"))
+        Dim shown As String = Text(html)
         Assert.Contains(HospitalName & " 12 Main StPhone : 555-0100", shown)
         Assert.Contains("Patient Visit Details", shown)
         Assert.Contains("Patient ID : T-VISIT Name : Mr JOHN SMITH Gender : Male", shown)
@@ -17,10 +18,15 @@ Public Class PatientReportTests
         Assert.Contains("Mobile : 555-2222", shown)
         Assert.Contains("1 01/12/2026 Dr Anna Lee Cardiology New 2 05/12/2026 Dr Bob King General Medicine Review", shown)
         Assert.Contains("Printed By : Jane Doe", shown)
+        Assert.Matches(TableThenFooter, html)
     End Sub
 
     Private Shared Function PrintFor(ByVal ptNo As String, ByVal query As String) As String
-        Return Text(Report(Print(SignIn("UserName=jane&HoCode=H1&CRMPtno=" & ptNo), query)))
+        Return Text(PrintHtmlFor(ptNo, query))
+    End Function
+
+    Private Shared Function PrintHtmlFor(ByVal ptNo As String, ByVal query As String) As String
+        Return Report(Print(SignIn("UserName=jane&HoCode=H1&CRMPtno=" & ptNo), query))
     End Function
 
     <Fact>
@@ -46,12 +52,14 @@ Public Class PatientReportTests
             " ('T-PEND', 'H1', '2026-02-01 09:50', '2026-02-02', 'OP', 'ANNA LEE', 'CARDIOLOGY OPD', 'MAIN LAB', false)," &
             " ('T-PEND', 'H1', '2026-02-03 14:05', '2026-02-04', 'IP', 'BOB KING', 'WARD 3', 'PHARMACY', false)," &
             " ('T-PEND', 'H1', '2026-02-03 15:00', '2026-02-04', 'IP', 'BOB KING', 'WARD 3', 'BILLED ALREADY', true)")
-        Dim shown As String = PrintFor("T-PEND", "Page=PendingBillsAlert")
+        Dim html As String = PrintHtmlFor("T-PEND", "Page=PendingBillsAlert")
+        Dim shown As String = Text(html)
         Assert.Contains("Pending Bills Alert", shown)
         Assert.Contains("Age : 40 ", shown)
         Assert.Contains("1 02/02/2026 OP T-PEND Mr Pending Patient Anna Lee Cardiology Opd Main Lab 01/02/2026 09:50 AM " &
                         "2 04/02/2026 IP T-PEND Mr Pending Patient Bob King Ward 3 Pharmacy 03/02/2026 02:05 PM", shown)
         Assert.DoesNotContain("Billed Already", shown)
+        Assert.Matches(TableThenFooter, html)
     End Sub
 
     <Fact>
@@ -62,9 +70,10 @@ Public Class PatientReportTests
             " ('T-APPR', 'H1', 'PK1', 'cardiac care', '2026-02-01', 'ECG', '2026-02-02', 'Y', 'U')," &
             " ('T-APPR', 'H1', 'PK1', 'cardiac care', '2026-02-01', 'ECHO', '2026-02-02', 'N', 'U')," &
             " ('T-APPR', 'H1', 'PK2', 'lab package', '2026-02-06', 'LFT', '2026-02-07', 'Y', 'C')")
-        Dim shown As String = PrintFor("T-APPR", "Page=Insuranceapprovaldetails")
+        Dim html As String = PrintHtmlFor("T-APPR", "Page=Insuranceapprovaldetails")
+        Assert.Matches(TableThenFooter, html)
         Assert.Contains("Package : CARDIAC CARE 1 01/02/2026 ECG 02/02/2026 Approved 2 01/02/2026 ECHO 02/02/2026 Pending " &
-                        "Package : LAB PACKAGE 3 05/02/2026 CBC Pending 4 06/02/2026 LFT 07/02/2026 Pending ", shown)
+                        "Package : LAB PACKAGE 3 05/02/2026 CBC Pending 4 06/02/2026 LFT 07/02/2026 Pending ", Text(html))
     End Sub
 
     <Fact>
@@ -106,15 +115,24 @@ Public Class PatientReportTests
     End Sub
 
     <Fact>
+    Public Sub AllDoctorsOrderingWithNoOrdersSaysNoDataFound()
+        AddPatient("T-ORD0", "NO ORDER PATIENT")
+        Dim shown As String = PrintFor("T-ORD0", "Page=AllDoctorsordering&fdate=01/02/2026&tdate=03/02/2026")
+        Assert.Contains("All Doctors Ordering Patient ID : T-ORD0 Name : Mr NO ORDER PATIENT", shown)
+        Assert.Contains("No Data Found! Printed By : Jane", shown)
+    End Sub
+
+    <Fact>
     Public Sub WaitingTimeRoundsToMinutesSkipsOtherDayConsultsAndAveragesEachDay()
         AddPatient("T-WAIT", "WAIT PATIENT")
         Sql("INSERT INTO visit (vs_no, pt_no, ho_code, visit_time, vitals_time, consult_start, outcome_time, lab_time, pharmacy_time) VALUES" &
             " ('T-WAIT-1', 'T-WAIT', 'H1', '2026-03-02 09:10:20', '2026-03-02 09:20', '2026-03-02 09:40:45', '2026-03-02 10:05:31', '2026-03-02 10:30', '2026-03-02 10:15')," &
             " ('T-WAIT-2', 'T-WAIT', 'H1', '2026-03-02 11:00', NULL, '2026-03-03 09:00', '2026-03-03 09:30', NULL, NULL)," &
             " ('T-WAIT-3', 'T-WAIT', 'H1', '2026-03-03 10:00', NULL, '2026-03-03 10:30', '2026-03-03 11:00', NULL, NULL)")
-        Dim shown As String = PrintFor("T-WAIT", "Page=PatientWaitingTimeAnalysis&fdate=02/03/2026&tdate=03/03/2026")
-        Assert.Matches("02/03/2026 1 T-WAIT WAIT PATIENT 09:10 AM 09:20 AM 09:41 AM 10:15 AM 10:30 AM 0:31 0:25 0:56 Average Time For Day \S+ \S+ 0:56 " &
-                       "03/03/2026 2 T-WAIT WAIT PATIENT 10:00 AM 10:30 AM 0:30 0:30 1:00 Average Time For Day \S+ \S+ 1:00 Printed By", shown)
+        Dim html As String = PrintHtmlFor("T-WAIT", "Page=PatientWaitingTimeAnalysis&fdate=02/03/2026&tdate=03/03/2026")
+        Assert.Contains("02/03/2026 1 T-WAIT WAIT PATIENT 09:10 AM 09:20 AM 09:41 AM 10:15 AM 10:30 AM 0:31 0:25 0:56 Average Time For Day 0:31 0:25 0:56 " &
+                        "03/03/2026 2 T-WAIT WAIT PATIENT 10:00 AM 10:30 AM 0:30 0:30 1:00 Average Time For Day 0:30 0:30 1:00 Printed By", Text(html))
+        Assert.Matches(TableThenFooter, html)
     End Sub
 
     <Fact>

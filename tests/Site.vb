@@ -57,6 +57,9 @@ Public Module Site
         Return If(start < 0, "", page.Substring(start))
     End Function
 
+    ''' <summary>The report's table closed before its footer, so the footer prints below it.</summary>
+    Public Const TableThenFooter As String = "</table>\s*</div>\s*<div class=""ReportFooter"">"
+
     ''' <summary>The text of the report: tags dropped, entities decoded, white space folded to one space.</summary>
     Public Function Text(ByVal html As String) As String
         Return Regex.Replace(WebUtility.HtmlDecode(Regex.Replace(html, "<[^>]*>", " ")), "\s+", " ")

@@ -1,3 +1,5 @@
+Imports System.Globalization
+Imports System.Text.RegularExpressions
 Imports Xunit
 
 ''' <summary>The ticket reports, each through the page as the site serves it.</summary>
@@ -40,6 +42,8 @@ Public Class TicketReportTests
         Assert.DoesNotContain("Detail of", shown)
         Assert.DoesNotContain("Caller Before", shown)
         Assert.DoesNotContain("Caller After", shown)
+        Dim printedOn As Date = Date.ParseExact(Regex.Match(shown, "Printed On : (\S+ \S+ \S+)").Groups(1).Value, "dd-MMM-yyyy hh:mm tt", CultureInfo.InvariantCulture)
+        Assert.InRange(printedOn, Date.Now.AddMinutes(-2), Date.Now)
     End Sub
 
     <Fact>
@@ -62,10 +66,14 @@ Public Class TicketReportTests
     Public Sub GroupedReportHeadsEachGroupForAllAndCaptionsOneValue(ByVal year As Integer, ByVal page As String, ByVal firstHeader As String,
                                                                   ByVal secondHeader As String, ByVal codePrefix As String, ByVal caption As String)
         AddTickets(year)
-        Dim all As String = Text(PrintTickets(year, "Page=" & page & "&Type=" & page & "&ddlValue=ALL&ChkStatus=N"))
+        Dim allHtml As String = PrintTickets(year, "Page=" & page & "&Type=" & page & "&ddlValue=ALL&ChkStatus=N")
+        Assert.Matches(TableThenFooter, allHtml)
+        Dim all As String = Text(allHtml)
         Assert.Matches(firstHeader & " 1 \d+ .*Caller One .* 2 \d+ .*Caller Three .*" & secondHeader & " 3 \d+ .*Caller Two .* Printed By", all)
         Assert.DoesNotContain("Detail of", all)
-        Dim one As String = Text(PrintTickets(year, "Page=" & page & "&Type=" & page & "&ddlValue=" & codePrefix & "2"))
+        Dim oneHtml As String = PrintTickets(year, "Page=" & page & "&Type=" & page & "&ddlValue=" & codePrefix & "2")
+        Assert.Matches(TableThenFooter, oneHtml)
+        Dim one As String = Text(oneHtml)
         Assert.Matches(caption & " Sl# .* 1 \d+ .*Caller Two .* Printed By", one)
         Assert.DoesNotContain("Caller One", one)
         Assert.DoesNotContain("Caller Three", one)
@@ -82,7 +90,8 @@ Public Class TicketReportTests
     <Fact>
     Public Sub TicketTextIsEncodedOnce()
         AddTickets(2041, "<b>Ann</b> & Co")
-        For Each query As String In {"Page=Status&Type=Status&ddlValue=ALL", "Page=Type&Type=Type&ddlValue=ALL", "Page=Agent&Type=Agent&ddlValue=TAG1"}
+        For Each query As String In {"Page=Status&Type=Status&ddlValue=ALL", "Page=Type&Type=Type&ddlValue=ALL", "Page=Agent&Type=Agent&ddlValue=TAG1",
+                                        "Page=Group&Type=Group&ddlValue=ALL&ChkStatus=Y"}
             Dim html As String = PrintTickets(2041, query)
             Assert.Contains("&lt;b&gt;Ann&lt;/b&gt; &amp; Co", html)
             Assert.DoesNotContain("<b>Ann", html)
