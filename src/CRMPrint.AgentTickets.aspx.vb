@@ -15,17 +15,11 @@ Partial Class CRM_CRMPrint
             Dim ds As DataTable = New DataTable
             Dim sHead As String = ""
             Dim Details As String = ""
-            Dim FooterHtml As String = ""
             Dim dFrom As Date
             Dim dTo As Date
             Dim Crmbll As New CrmBLL()
             Dim sbPrintRslt As New System.Text.StringBuilder
             Dim SlNo As Integer = 0
-            Dim Agentidtot As String = ""
-            Dim samestaffids As Integer = 0
-            Dim dt As New DataTable
-            Dim patinfo As New CrmPatientInfo
-            Dim AgentId As String = ""
             Dim prvAgentid As String = ""
             Dim ddlvalue As String = ""
             Dim HtmlFile As String = ""
@@ -48,7 +42,7 @@ Partial Class CRM_CRMPrint
             ' other combination takes the single-agent branch, which passes ddlValue through
             ' unchanged.
             If Request("Type") = "Agent" And Request("ddlValue") = "ALL" Then
-                Dim Status As Boolean = HospitalInformationIncReport(sHead, "P")
+                HospitalInformationIncReport(sHead, "P")
                 Dim SubTyp As String = ""
                 ddlvalue = ""
                 ds = Crmbll.GetTicketDetailsReports(dFrom, dTo, ddlvalue, SubTyp, RptType)
@@ -212,7 +206,7 @@ Partial Class CRM_CRMPrint
                 End If
 
             Else
-                Dim Status As Boolean = HospitalInformationIncReport(sHead, "P")
+                HospitalInformationIncReport(sHead, "P")
                 Dim SubTyp As String = ""
                 ddlvalue = Request("ddlValue")
                 ds = Crmbll.GetTicketDetailsReports(dFrom, dTo, ddlvalue, SubTyp, RptType)

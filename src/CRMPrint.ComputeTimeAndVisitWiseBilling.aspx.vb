@@ -58,7 +58,6 @@ Partial Class CRM_CRMPrint
         Try
             Dim dt As New DataTable
             Dim strrepval As String = ""
-            Dim str As String = ""
             Dim odal_Clinic As New Cylaza.Mediware.CAS.Domain.CrmBLL()
 
             Dim sb As New StringBuilder
@@ -109,7 +108,7 @@ Partial Class CRM_CRMPrint
             ' text.
             strrepval = Server.HtmlDecode(rdrPrint.ReadToEnd())
             rdrPrint.Close()
-            Dim result As Boolean = HospitalInformationIncReport(strrepval, "P")
+            HospitalInformationIncReport(strrepval, "P")
 
             dt = odal_Clinic.VisitWiseBillingReport(Session("CRMPtno"), fdate, tdate, Session("HoCode"))
 

@@ -23,12 +23,9 @@ Partial Class CRM_CRMPrint : Inherits System.Web.UI.Page
         Try
             Dim pdtdata As New DataTable
             Dim prnthtm As String = ""
-            Dim divstring As String = ""
             Dim bll As New CrmBLL()
             Dim strbuild As New StringBuilder
             Dim i As Integer = 0
-            Dim dadata As New DataTable
-            Dim celData As New CrmPatientInfo
             Dim groupcodestr, fsts, date_Str As String
             Dim path As String
             Dim strVal As String = ""
@@ -50,7 +47,7 @@ Partial Class CRM_CRMPrint : Inherits System.Web.UI.Page
             _genfun.ConvertToDate(todate, td, "dd/MM/yyyy")
             strVal = Request("Type")
             If Request("Type") = "Dept" And Request("ddlValue") = "ALL" Then
-                Dim dtinchtml = HospitalInformationIncReport(prnthtm, "P")
+                HospitalInformationIncReport(prnthtm, "P")
 
                 fsts = ""
 
@@ -238,7 +235,7 @@ Partial Class CRM_CRMPrint : Inherits System.Web.UI.Page
             Else
 
                 fsts = "AND CRMTICKETS.GR_CODE ='" & Replace(Request("ddlValue"), "'", "''") & "' "
-                Dim dtinchtml = HospitalInformationIncReport(prnthtm, "P")
+                HospitalInformationIncReport(prnthtm, "P")
                 pdtdata = bll.GetTicketDetailsReports(fd, td, date_Str, fsts, strVal)
                 If pdtdata.Rows.Count > 0 Then
                     strbuild.Clear()

@@ -19,12 +19,9 @@ Partial Public Class CRM_CRMPrint
 
 
             Dim htmlstring = ""
-            Dim tempContent As String = ""
             Dim _crm As New CrmBLL
             Dim strHtml As New StringBuilder
             Dim slno = 0
-            Dim _dtusers As New DataTable
-            Dim patient As New CrmPatientInfo
             Dim _SG_CODE As String = ""
             Dim filter As String = ""
             Dim status As String = ""
@@ -43,7 +40,7 @@ Partial Public Class CRM_CRMPrint
             _genfun.ConvertToDate(todate, _toDate, "dd/MM/yyyy")
             Dim type As String = Request("Type")
             If Request("Type") = "Group" And Request("ddlValue") = "ALL" Then
-                Dim hois = HospitalInformationIncReport(htmlstring, "P")
+                HospitalInformationIncReport(htmlstring, "P")
                 filter = ""
 
                 _dt = _crm.GetTicketDetailsReports(_fromDate, _toDate, status, filter, type)
@@ -222,7 +219,7 @@ Partial Public Class CRM_CRMPrint
                 End If
             Else
                 filter = "AND CRMTICKETS.SG_CODE ='" & Replace(Request("ddlValue"), "'", "''") & "' "
-                Dim hois = HospitalInformationIncReport(htmlstring, "P")
+                HospitalInformationIncReport(htmlstring, "P")
                 _dt = _crm.GetTicketDetailsReports(_fromDate, _toDate, status, filter, type)
 
                 If _dt.Rows.Count > 0 Then

@@ -22,12 +22,9 @@ Partial Class CRM_CRMPrint
         Dr = _HospitalBll.RetrieveAsDt
 
         Dim _PtBll As PatientBLL = New PatientBLL
-        Dim dtPatient As DataTable
-        dtPatient = New DataTable
         Dim result As Boolean
 
         Dim hospitalAddress As String = ""
-        Dim mailID As String = ""
 
         _FileData = _FileData.Replace("[HospitalName]", Server.HtmlEncode(Dr.Rows(0).Item("HospitalName")))
 
@@ -92,12 +89,10 @@ Partial Class CRM_CRMPrint
         Try
             Dim dtCrm As New DataTable
             Dim strpraway As String = ""
-            Dim msgfromatc As String = ""
 
             Dim _CrmBll As CrmBLL = New CrmBLL()
 
             Dim _sb As New StringBuilder
-            Dim _iresult As Boolean
             Dim usaprafilepath As FileInfo
             Dim usaprastreamreader As StreamReader
             Dim _path, _ipno As String
@@ -155,7 +150,7 @@ Partial Class CRM_CRMPrint
             strpraway = Server.HtmlDecode(usaprastreamreader.ReadToEnd())
             usaprastreamreader.Close()
 
-            _iresult = HospitalInformationIncReport(strpraway, "P")
+            HospitalInformationIncReport(strpraway, "P")
 
 
             ' The session values are read again here instead of using _ipno.

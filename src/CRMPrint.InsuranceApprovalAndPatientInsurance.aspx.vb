@@ -25,7 +25,6 @@ Partial Class CRM_CRMPrint
         Try
             Dim dtInsInfo As New DataTable
             Dim htmlPrint As String = ""
-            Dim UrlStrng As String = ""
             Dim CrmBLL As New CrmBLL
             Dim sbInsurance As New StringBuilder
             Dim inc As Integer = 0
@@ -80,7 +79,7 @@ Partial Class CRM_CRMPrint
             ' substituted afterwards are encoded one by one, so the decoding does not touch them.
             htmlPrint = Server.HtmlDecode(str.ReadToEnd)
             str.Close()
-            Dim inclStat As Boolean = HospitalInformationIncReport(htmlPrint, "P")
+            HospitalInformationIncReport(htmlPrint, "P")
 
             dtInsInfo = CrmBLL.LoadInsuranceApproval(Session("CRMPtno"), Session("HoCode"))
 
@@ -266,10 +265,8 @@ Partial Class CRM_CRMPrint
         Try
             Dim dtInsInfo As New DataTable
             Dim htmlPrint As String = ""
-            Dim UrlStrng As String = ""
             Dim CrmBLL As New CrmBLL
             Dim sbInsurance As New StringBuilder
-            Dim inc As Integer = 0
             'Patient Information 
 
             Dim dtptdtls As New DataTable
@@ -313,7 +310,7 @@ Partial Class CRM_CRMPrint
             ' Decoded before replacement, for the same reason as in GetInsuranceApproval.
             htmlPrint = Server.HtmlDecode(str.ReadToEnd)
             str.Close()
-            Dim inclStat As Boolean = HospitalInformationIncReport(htmlPrint, "P")
+            HospitalInformationIncReport(htmlPrint, "P")
 
             ' Rows are looked up by the ptno argument, not by the session patient used for the
             ' header.

@@ -14,7 +14,6 @@ Partial Class CRM_CRMPrint
         Try
             Dim _dt As DataTable = New DataTable()
             Dim Html$ = ""
-            Dim BranchId$ = ""
             Dim _Dal As New CrmBLL()
             Dim sb As New System.Text.StringBuilder()
             Dim slno As Integer = 0
@@ -65,8 +64,7 @@ Partial Class CRM_CRMPrint
             ' HTML before the placeholders are filled.
             Html = Server.HtmlDecode(tr.ReadToEnd)
             tr.Close()
-            Dim bool1 As Boolean
-            bool1 = HospitalInformationIncReport(Html, "P")
+            HospitalInformationIncReport(Html, "P")
 
             _dt = _Dal.GetInsuranceHistory(Session("CRMPtno"), Session("HoCode"))
             If _dt.Rows.Count > 0 Then
@@ -220,10 +218,8 @@ Partial Class CRM_CRMPrint
         Try
             Dim _dt As DataTable = New DataTable()
             Dim Html$ = ""
-            Dim BranchId$ = ""
             Dim _Dal As New CrmBLL()
             Dim sb As New System.Text.StringBuilder()
-            Dim slno As Integer = 0
             Dim _dt1 As Data.DataTable = New Data.DataTable()
             Dim _patient As CrmPatientInfo = New CrmPatientInfo(), Param As String
             Dim PtMoblie As String
@@ -260,8 +256,7 @@ Partial Class CRM_CRMPrint
             ' The request dates are read day first, as dd/MM/yyyy.
             _genfun.ConvertToDate(Request("fdate"), fromdate, "dd/MM/yyyy")
             _genfun.ConvertToDate(Request("tdate"), todate, "dd/MM/yyyy")
-            Dim bool1 As Boolean
-            bool1 = HospitalInformationIncReport(Html, "P")
+            HospitalInformationIncReport(Html, "P")
             ' The dates go in as to-date then from-date. Keep this order matched to the method's
             ' parameters.
             _dt = _Dal.getAllDoctordrsOrdering(Session("CRMPtno"), todate, fromdate, Session("HoCode"))

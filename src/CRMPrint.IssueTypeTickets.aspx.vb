@@ -17,12 +17,9 @@ Partial Class CRM_CRMPrint
             Dim frmDt As DateTime
             Dim ToDt As DateTime
             Dim StrHtml As String = ""
-            Dim OrderNo As String = ""
             objcrmbll = New CrmBLL
             Dim sb As New System.Text.StringBuilder
             Dim Count As Integer = 0
-            Dim dtAttachmentDetails As New DataTable
-            Dim objPatientInfo As New CrmPatientInfo
             Dim StrTicketType As String = ""
             Dim StrFilter As String = ""
             Dim OrderNoNew As String = ""
@@ -51,7 +48,7 @@ Partial Class CRM_CRMPrint
             ' A grouped list of all types is produced only when Type is "Type" and ddlValue is
             ' "ALL". Any other combination takes the single-type branch and filters on ddlValue.
             If Request("Type") = "Type" And Request("ddlValue") = "ALL" Then
-                Dim chkHospaital As Boolean = HospitalInformationIncReport(StrHtml, "P")
+                HospitalInformationIncReport(StrHtml, "P")
                 StrFilter = ""
                 Dt = objcrmbll.GetTicketDetailsReports(frmDt, ToDt, OrderNoNew, StrFilter, Userfullname)
                 ' Must run before the loop below, which appends cell values without any further
@@ -265,7 +262,7 @@ Partial Class CRM_CRMPrint
 
                 End If
             Else
-                Dim chkHospaital As Boolean = HospitalInformationIncReport(StrHtml, "P")
+                HospitalInformationIncReport(StrHtml, "P")
                 ' Single quotes in ddlValue are doubled so the value stays inside the quoted
                 ' literal of this filter text. For example, O'B becomes 'O''B'.
                 StrFilter = "AND CRMTICKETS.PFOP_SLNO ='" & Replace(Request("ddlValue"), "'", "''") & "' "

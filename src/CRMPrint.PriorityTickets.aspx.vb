@@ -17,13 +17,10 @@ Partial Class CRM_CRMPrint
         Try
             Dim objData As DataTable = New DataTable
             Dim html As String = ""
-            Dim titlehtml As String = ""
             Dim objCrm As New CrmBLL
 
             Dim Strbuild As StringBuilder = New StringBuilder()
             Dim i4 As Integer = 0
-            Dim tblTicketOverview As DataTable = New DataTable
-            Dim objTicketInfo As New CrmPatientInfo
 
             Dim PatientCode As String = ""
             Dim WhereCond As String = ""
@@ -49,7 +46,7 @@ Partial Class CRM_CRMPrint
             _genfun.ConvertToDate(todate, ftodate, "dd/MM/yyyy")
             If Request("Type") = "Priority" And Request("ddlValue") = "ALL" Then
 
-                Dim HexistsInc As Boolean = HospitalInformationIncReport(html, "P")
+                HospitalInformationIncReport(html, "P")
                 WhereCond = ""
                 objData = objCrm.GetTicketDetailsReports(frdate, ftodate, Inccond, WhereCond, Type)
                 If (objData.Rows.Count > 0) Then
@@ -245,7 +242,7 @@ Partial Class CRM_CRMPrint
                 End If
             Else
 
-                Dim HexistsIncluser As Boolean = HospitalInformationIncReport(html, "P")
+                HospitalInformationIncReport(html, "P")
                 WhereCond = "AND CRMTICKETS.CP_CODE  ='" & Replace(Request("ddlValue"), "'", "''") & "' "
                 objData = objCrm.GetTicketDetailsReports(frdate, ftodate, Inccond, WhereCond, Type)
                 If (objData.Rows.Count > 0) Then

@@ -25,13 +25,9 @@ Partial Public Class CRM_CRMPrint
         Try
             Dim dtTickL As DataTable = New DataTable
             Dim template As String = ""
-            Dim uploadedPath As String = ""
             Dim crmObj As New CrmBLL
             Dim tasksum As New StringBuilder
             Dim tskcount As Integer = 0
-            Dim dtstatus As DataTable = New DataTable
-            Dim rdr As CrmPatientInfo
-            rdr = New CrmPatientInfo
             Dim CRCode As String = ""
             Dim OPT As String = ""
             Dim RqType As String = ""
@@ -51,7 +47,7 @@ Partial Public Class CRM_CRMPrint
             _genfun.ConvertToDate(fdate, fdte, "dd/MM/yyyy")
             _genfun.ConvertToDate(todate, todte, "dd/MM/yyyy")
             If Request("Type") = "Request" And Request("ddlValue") = "ALL" Then
-                Dim HOS As Boolean = Me.HospitalInformationIncReport(template, "P")
+                Me.HospitalInformationIncReport(template, "P")
                 OPT = ""
                 dtTickL = crmObj.GetTicketDetailsReports(fdte, todte, RqType, OPT, Type)
                 If dtTickL.Rows.Count > 0 Then
@@ -235,7 +231,7 @@ Partial Public Class CRM_CRMPrint
                     tasksum.AppendLine("</table>")
                 End If
             Else
-                Dim hosResult As Boolean = Me.HospitalInformationIncReport(template, "P")
+                Me.HospitalInformationIncReport(template, "P")
                 OPT = "AND CRMTICKETS.CR_CODE ='" & Replace(Request("ddlValue"), "'", "''") & "' "
                 dtTickL = crmObj.GetTicketDetailsReports(fdte, todte, RqType, OPT, Type)
                 If dtTickL.Rows.Count > 0 Then

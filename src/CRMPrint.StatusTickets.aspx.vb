@@ -15,16 +15,12 @@ Partial Class CRM_CRMPrint
         Try
             Dim dt As DataTable = New DataTable()
             Dim PrintStringTemplate As String = ""
-            Dim Attachmentcount As String = ""
             Dim ValueDate As DateTime
             Dim TskDate As DateTime
             Dim crmBLL As CrmBLL = New CrmBLL
             Dim sbTask As StringBuilder = New StringBuilder()
             Dim ir As Integer = 0
-            Dim dtTask As DataTable = New DataTable
-            Dim crmpateint As New CrmPatientInfo
             Dim TskId As String = ""
-            Dim IsCompHeaderPrinted As Boolean = False
             Dim Searchstr As String = ""
             Dim TrackingNo As String = ""
             fdate = Request("FrmDt")
@@ -40,7 +36,7 @@ Partial Class CRM_CRMPrint
             PrintStringTemplate = Server.HtmlDecode(stream.ReadToEnd())
             stream.Close()
             If Request("Type") = "Status" And Request("ddlValue") = "ALL" Then
-                IsCompHeaderPrinted = HospitalInformationIncReport(PrintStringTemplate, "P")
+                HospitalInformationIncReport(PrintStringTemplate, "P")
                 Searchstr = ""
                 dt = crmBLL.GetTicketDetailsReports(TskDate, ValueDate, TrackingNo, Searchstr, Type)
                 If dt.Rows.Count > 0 Then
@@ -225,7 +221,7 @@ Partial Class CRM_CRMPrint
                 End If
             Else
                 Searchstr = "AND CRMTICKETS.TSC_ID ='" & Replace(Request("ddlValue"), "'", "''") & "' "
-                IsCompHeaderPrinted = HospitalInformationIncReport(PrintStringTemplate, "P")
+                HospitalInformationIncReport(PrintStringTemplate, "P")
                 dt = crmBLL.GetTicketDetailsReports(TskDate, ValueDate, TrackingNo, Searchstr, Type)
                 If dt.Rows.Count > 0 Then
                     sbTask.Clear()

@@ -21,18 +21,14 @@ Partial Class CRM_CRMPrint
 
             Dim DtTickets As New DataTable
             Dim _report_html As String = ""
-            Dim strHTML As String = ""
             Dim _crmbll As New CrmBLL()
             Dim strsub As New StringBuilder()
             Dim Ticketcount As Integer = 0
-            Dim TicketDt As New DataTable
-            Dim _crmcore As New CrmPatientInfo()
             Dim crditdate As String = ""
             Dim sttDate, endDate As Date
             Dim srvpthtml As String
             Dim fileHtml As System.IO.FileInfo
             Dim ftxt As System.IO.StreamReader
-            Dim showMediware As Boolean
 
             ' The template is read from disk on every print. Its [FromDate], [ToDate],
             ' [REPOTITLE], [Details], [UserName] and [PrintedDate] placeholders are filled below.
@@ -55,7 +51,7 @@ Partial Class CRM_CRMPrint
 
 
 
-            showMediware = HospitalInformationIncReport(_report_html, "P")
+            HospitalInformationIncReport(_report_html, "P")
             ' Both reports call this query with the same arguments. They differ only in layout.
             DtTickets = _crmbll.GetTicketDetailsReports(sttDate, endDate, "", "", "")
 
@@ -325,18 +321,13 @@ Partial Class CRM_CRMPrint
 
             Dim DtTickets As New DataTable
             Dim _report_html As String = ""
-            Dim strHTML As String = ""
             Dim _crmbll As New CrmBLL()
             Dim strsub As New StringBuilder()
             Dim Ticketcount As Integer = 0
-            Dim TicketDt As New DataTable
-            Dim _crmcore As New CrmPatientInfo()
-            Dim crditdate As String = ""
             Dim sttDate, endDate As Date
             Dim srvpthtml As String
             Dim fileHtml As System.IO.FileInfo
             Dim ftxt As System.IO.StreamReader
-            Dim showMediware As Boolean
 
             srvpthtml = Server.MapPath("~") + "/CRM/html/"
             fileHtml = New FileInfo(srvpthtml + "PrintCRMReport.html")
@@ -349,7 +340,7 @@ Partial Class CRM_CRMPrint
             _genfun.ConvertToDate(Request("FrmDt"), sttDate, "dd/MM/yyyy")
             _genfun.ConvertToDate(Request("ToDt"), endDate, "dd/MM/yyyy")
 
-            showMediware = HospitalInformationIncReport(_report_html, "P")
+            HospitalInformationIncReport(_report_html, "P")
             DtTickets = _crmbll.GetTicketDetailsReports(sttDate, endDate, "", "", "")
 
             If DtTickets.Rows.Count > 0 Then

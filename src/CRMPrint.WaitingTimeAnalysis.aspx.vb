@@ -24,24 +24,11 @@ Partial Class CRM_CRMPrint
         Try
             Dim all_bill As New DataTable
             Dim dres As String = ""
-            Dim strData As String = ""
-            Dim slno As Long = 1
-            Dim sNo As Integer = 1
-            Dim repoType As String = ""
             Dim cr As New CrmBLL
-            Dim RowsPP As Integer = 25
-            Dim TotalCount As Integer = 0
             Dim ssb As New System.Text.StringBuilder
-            Dim ptsno As Integer = 0
-            Dim startPage As String = ""
-            Dim endPage As String = ""
-            Dim totalPage As String = ""
-            Dim strNextPage As String = ""
             Dim IsDateDiff As Boolean = False
             Dim dtPateintDetail As New DataTable
             Dim patientInfo As New CrmPatientInfo
-            Dim strDateCount As Integer = 1
-            Dim strDatetem As Date
 
             Dim strPatient As String = CStr(Session("CRMPtno"))
             If strPatient.Trim.Length > 0 Then
@@ -73,9 +60,8 @@ Partial Class CRM_CRMPrint
             dres = Server.HtmlDecode(reader.ReadToEnd())
             reader.Close()
 
-            Dim IsHospitalGet As Boolean = HospitalInformationIncReport(dres, "P")
+            HospitalInformationIncReport(dres, "P")
 
-            Dim strRepotitle As String = ""
             Dim strPatientId As String = CStr(Session("CRMPtno"))
 
             Dim fdate1 As Date
@@ -85,22 +71,13 @@ Partial Class CRM_CRMPrint
             _genfun.ConvertToDate(Request("tdate"), tdate1, "dd/MM/yyyy")
 
             all_bill = cr.GetPatientWiseItemAnalysis(fdate1, tdate1, strPatientId, Session("HoCode"))
-            slno = 1
             Dim intVisitCount As Integer = 0
             Dim intConsultCount As Double = 0
-            Dim intpharmCount As Integer = 0
             Dim inttotalVtime As Double = 0
             Dim inttotalctime As Double = 0
-            Dim inttotalbtime As Integer = 0
             Dim dblttWaitTime As Double
             Dim dblAvgWaitTime As Double = 0
-            Dim IsAvail As Boolean = False
-            Dim IsQueue As Boolean = False
             Dim intV As Double = 0
-            Dim inttotalV As Double = 0
-            Dim strqueueFCount As Integer = 0
-            Dim intQueueACount As Double = 0
-            Dim intconsult As Integer = 0
             Dim IsQueueFirstTime As Boolean = False
             Dim intRCount As Integer = 0
             ' When the query returns no rows the table is never started, and [Details] is replaced
@@ -149,49 +126,24 @@ Partial Class CRM_CRMPrint
                 ssb.AppendLine("</tr>")
                 ssb.AppendLine("</thead>")
                 Dim strCurrentDate As String
-                Dim dtCurrentDate As Date
                 Dim strPreviousDate As Date
                 Dim strCurrentVisitStartDate As String
-                Dim strVisitStartDate As String
                 Dim strCurrentConsultStartDate As String
-                Dim strConsultStartDate As String
                 Dim strCurrentBilldate As String
                 Dim strBilldate As String
-                Dim strCurrentpharmaDate As String
                 Dim strpharmaDate As String
                 Dim strCurrentLabDate As String
-                Dim strLabDate As String
-                Dim IsConsultAvail As Boolean = False
-                Dim IsLabAvail As Boolean = False
-                Dim ctime As String = ""
-                Dim btime As String = ""
-                Dim courseTime As String = ""
                 Dim strOutComeDate As Date
                 Dim strOutComeTime As Date
                 Dim strVSDDate As Date
                 Dim strVSDTime As Date
                 Dim strQueueStartDate As Date
-                Dim strQueueStartTime As String
                 Dim strQueueAuthDate As Date
-                Dim strQueueAuthTime As Date
-                Dim strQueueFAuthDate As Date
-                Dim strQueueFAuthTime As Date
-                Dim strpharmacystartDate As String
                 Dim datePharmaStart As Date
-                Dim strCourseTime As String = ""
-                Dim strVitalsDateTime As String = ""
-                Dim strVitalsDateDiffTime As String = ""
-                Dim blnqueue As Boolean = False
 
-                Dim fncname As String = ""
-                Dim fncMonth As String = ""
-                Dim IsDateplusOne As Boolean = False
                 Dim strGrpQueueDate As Date
 
                 For i As Integer = 0 To all_bill.Rows.Count - 1
-                    IsQueue = True
-                    IsAvail = True
-                    blnqueue = True
                     ' When VSD_DATE is null, strVSDDate keeps the previous row's date, so that row
                     ' stays in the current day group.
                     If Not IsDBNull(all_bill.Rows(i)("VSD_DATE")) Then strCurrentDate = _genfun.GetDateString(CDate(all_bill.Rows(i)("VSD_DATE")), "dd/MM/yyyy") Else strCurrentDate = ""
@@ -430,7 +382,6 @@ Partial Class CRM_CRMPrint
 
                         End If
                         Dim ctimeInNumeric As String = ""
-                        Dim btimeInNumeric As String = ""
                         Dim strQueueWaitTime As String = ""
                         ' E is the consultation start minus the visit time, in hours. It prints
                         ' 0.00 when the visit time is missing or falls after the consultation.
@@ -439,7 +390,6 @@ Partial Class CRM_CRMPrint
                             ssb.AppendLine("<td style='font-size:13px;text-align: left;'>")
                             ssb.AppendLine(strQueueWaitTime)
                             ssb.AppendLine("</td>")
-                            If Not IsDateDiff Then IsQueue = False
                         Else
                             strQueueWaitTime = "0.00"
                             ssb.AppendLine("<td style='font-size:13px;text-align: left;'>")
@@ -453,7 +403,6 @@ Partial Class CRM_CRMPrint
                             ssb.AppendLine("<td style='font-size:13px;text-align: left;'>")
                             ssb.AppendLine(ctimeInNumeric)
                             ssb.AppendLine("</td>")
-                            If Not IsDateDiff Then IsAvail = False
                         Else
                             ctimeInNumeric = "0.00"
                             ssb.AppendLine("<td style='font-size:13px;text-align: left;'>")
@@ -469,16 +418,11 @@ Partial Class CRM_CRMPrint
                         If strQueueStartDate < strVSDTime Or strOutComeTime < strQueueStartDate Then
                             If strOutComeTime >= strQueueStartDate And strCurrentBilldate <> "" Then
                                 dblttWaitTime = dblttWaitTime + strOutComeTime.Subtract(strQueueStartDate).TotalHours
-                                intQueueACount = intQueueACount + strOutComeTime.Subtract(strQueueStartDate).TotalHours
-                                inttotalV = inttotalV + strOutComeTime.Subtract(strQueueStartDate).TotalHours
                                 ssb.AppendLine("<td style='font-size:13px;text-align: left;'>")
                                 ssb.AppendLine(ctimeInNumeric)
                                 ssb.AppendLine("</td>")
-                                btimeInNumeric = ctimeInNumeric
                             ElseIf strQueueStartDate >= strVSDTime And strCurrentVisitStartDate <> "" Then
                                 dblttWaitTime = dblttWaitTime + strQueueStartDate.Subtract(strVSDTime).TotalHours
-                                intQueueACount = intQueueACount + strQueueStartDate.Subtract(strVSDTime).TotalHours
-                                inttotalV = inttotalV + strQueueStartDate.Subtract(strVSDTime).TotalHours
                                 ssb.AppendLine("<td style='font-size:13px;text-align: left;'>")
                                 ssb.AppendLine(strQueueWaitTime)
                                 ssb.AppendLine("</td>")
@@ -496,27 +440,20 @@ Partial Class CRM_CRMPrint
                             ssb.AppendLine(ComputeTime((strQueueStartDate.Subtract(strVSDTime).TotalHours + strOutComeTime.Subtract(strQueueStartDate).TotalHours), IsDateDiff))
                             ssb.AppendLine("</td>")
                             dblttWaitTime = dblttWaitTime + (strQueueStartDate.Subtract(strVSDTime).TotalHours + strOutComeTime.Subtract(strQueueStartDate).TotalHours)
-                            intQueueACount = intQueueACount + (strQueueStartDate.Subtract(strVSDTime).TotalHours + strOutComeTime.Subtract(strQueueStartDate).TotalHours)
-                            inttotalV = inttotalV + (strQueueStartDate.Subtract(strVSDTime).TotalHours + strOutComeTime.Subtract(strQueueStartDate).TotalHours)
                         End If
 
                         ' Only legs that passed the same checks as E and F are added to the day
                         ' totals, while the visit count below grows for every printed row.
                         If strQueueStartDate >= strVSDTime And strCurrentVisitStartDate <> "" Then
-                            inttotalbtime = inttotalbtime + strQueueStartDate.Subtract(strVSDTime).TotalHours
                             inttotalVtime = inttotalVtime + strQueueStartDate.Subtract(strVSDTime).TotalHours
                             intV = intV + strQueueStartDate.Subtract(strVSDTime).TotalHours
                         End If
                         If strOutComeTime >= strQueueStartDate And strCurrentBilldate <> "" Then
-                            intpharmCount = intpharmCount + strOutComeTime.Subtract(strQueueStartDate).TotalHours
                             inttotalctime = inttotalctime + strOutComeTime.Subtract(strQueueStartDate).TotalHours
-                            strqueueFCount = strqueueFCount + strOutComeTime.Subtract(strQueueStartDate).TotalHours
                         End If
                         intConsultCount = intConsultCount + 1
                         intVisitCount = intVisitCount + 1
-                        intconsult = intconsult + 1
                         ssb.AppendLine("</tr>")
-                        slno = slno + 1
                     End If
                 Next
                 ' The last day's average row is written here, because the one inside the loop is

@@ -80,10 +80,8 @@ Partial Public Class CRM_CRMPrint
         Try
             Dim dtReport As New DataTable
             Dim strHTML As String = ""
-            Dim strRequest As String = ""
             Dim objcrm As New CrmBLL
             Dim tabledata As New StringBuilder
-            Dim i As Integer = 0
             Dim dtpatient As New DataTable
             Dim crmpatientinfo As New CrmPatientInfo
             Dim strpatino As String = CType(Session("CRMPtno"), String)
@@ -114,7 +112,7 @@ Partial Public Class CRM_CRMPrint
             Dim str2 As StreamReader = finfo_Temp.OpenText
             strHTML = Server.HtmlDecode(str2.ReadToEnd())
             str2.Close()
-            Dim retVal As Boolean = HospitalInformationIncReport(strHTML, "P")
+            HospitalInformationIncReport(strHTML, "P")
             dtReport = objcrm.LabortortTatReportData(ptno, "")
 
 
@@ -179,7 +177,6 @@ Partial Public Class CRM_CRMPrint
         Try
             Dim dtReport As New DataTable
             Dim strHTML As String = ""
-            Dim strRequest As String = ""
             Dim objcrm As New CrmBLL
             Dim tabledata As New StringBuilder
             Dim i As Integer = 0
@@ -213,7 +210,7 @@ Partial Public Class CRM_CRMPrint
             Dim str2 As StreamReader = finfo_Temp.OpenText
             strHTML = Server.HtmlDecode(str2.ReadToEnd())
             str2.Close()
-            Dim retVal As Boolean = HospitalInformationIncReport(strHTML, "P")
+            HospitalInformationIncReport(strHTML, "P")
             dtReport = objcrm.LoadPatientVisitDetails(Session("CRMPtno"), Session("HoCode"))
 
 
