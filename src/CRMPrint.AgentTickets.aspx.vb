@@ -50,9 +50,6 @@ Partial Class CRM_CRMPrint
                 ' markup. The loops below append string values raw and rely on this step.
                 HtmlEncodeTextColumns(ds)
                 If ds.Rows.Count > 0 Then
-                    sbPrintRslt.Clear()
-
-                    sbPrintRslt = New System.Text.StringBuilder
                     sbPrintRslt.AppendLine("<table id='tblTaskSummary' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 12px;text-align:left;font-size:8px'>")
                     sbPrintRslt.AppendLine("<thead id='thead1' style='background: #e3e2e2;width:32px'>")
                     sbPrintRslt.AppendLine("<tr style='height:32px'>")
@@ -214,9 +211,6 @@ Partial Class CRM_CRMPrint
                 ' With no rows, sbPrintRslt stays empty and [Details] is replaced with an empty
                 ' string. The page then prints only the template header.
                 If ds.Rows.Count > 0 Then
-                    sbPrintRslt.Clear()
-
-                    sbPrintRslt = New System.Text.StringBuilder
                     sbPrintRslt.AppendLine("<div> <table style='margin-left: 1%;width:97%;padding-top:10px '>")
                     sbPrintRslt.AppendLine("   <tr style='text-align:left ;font-weight:bold;'>")
                     sbPrintRslt.AppendLine(" <td style='width:4%'>Agent :</td>")

@@ -120,8 +120,6 @@ Partial Class CRM_CRMPrint
 
 
             If dt.Rows.Count > 0 Then
-                sb.Clear()
-                sb = New StringBuilder
                 sb.AppendLine("<table id='tblStoreIssue' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 40px;text-align: center;'>")
                 sb.AppendLine("<thead>")
                 sb.AppendLine("<tr style='height: 32px;'>")

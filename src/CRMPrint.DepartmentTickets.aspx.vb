@@ -53,8 +53,6 @@ Partial Class CRM_CRMPrint : Inherits System.Web.UI.Page
 
                 pdtdata = bll.GetTicketDetailsReports(fd, td, date_Str, fsts, strVal)
                 If pdtdata.Rows.Count > 0 Then
-                    strbuild.Clear()
-                    strbuild = New StringBuilder
                     strbuild.AppendLine("<table id='tblTaskSummary' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 12px;text-align:left;font-size:8px'>")
                     strbuild.AppendLine("<thead id='thead1' style='background: #e3e2e2;width:32px'>")
                     strbuild.AppendLine("<tr style='height:32px'>")
@@ -238,8 +236,6 @@ Partial Class CRM_CRMPrint : Inherits System.Web.UI.Page
                 HospitalInformationIncReport(prnthtm, "P")
                 pdtdata = bll.GetTicketDetailsReports(fd, td, date_Str, fsts, strVal)
                 If pdtdata.Rows.Count > 0 Then
-                    strbuild.Clear()
-                    strbuild = New StringBuilder
                     strbuild.AppendLine("<div> <table style='margin-left: 1%;width:97%;padding-top:10px '>")
                     strbuild.AppendLine("   <tr style='text-align:left ;font-weight:bold;'>")
                     strbuild.AppendLine(" <td style='width:7%'>Department :</td>")

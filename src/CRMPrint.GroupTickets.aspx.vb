@@ -45,8 +45,6 @@ Partial Public Class CRM_CRMPrint
 
                 _dt = _crm.GetTicketDetailsReports(_fromDate, _toDate, status, filter, type)
                 If _dt.Rows.Count > 0 Then
-                    strHtml.Clear()
-                    strHtml = New StringBuilder
                     strHtml.AppendLine("<table id='tblTaskSummary' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 12px;text-align:left;font-size:8px'>")
                     strHtml.AppendLine("<thead id='thead1' style='background: #e3e2e2;width:32px'>")
                     strHtml.AppendLine("<tr style='height:32px'>")
@@ -223,8 +221,6 @@ Partial Public Class CRM_CRMPrint
                 _dt = _crm.GetTicketDetailsReports(_fromDate, _toDate, status, filter, type)
 
                 If _dt.Rows.Count > 0 Then
-                    strHtml.Clear()
-                    strHtml = New StringBuilder
                     strHtml.AppendLine("<div> <table style='margin-left: 1%;width:97%;padding-top:10px '>")
                     strHtml.AppendLine("   <tr style='text-align:left ;font-weight:bold;'>")
                     strHtml.AppendLine(" <td style='width:7%'>Group :</td>")

@@ -17,12 +17,10 @@ Partial Class CRM_CRMPrint
         Dim OpConBll As OpConsultBLL = New OpConsultBLL
         Dim Dr As DataTable
         Dim _HospitalBll As HospitalBLL
-        Dr = New DataTable
         _HospitalBll = New HospitalBLL
         Dr = _HospitalBll.RetrieveAsDt
 
         Dim _PtBll As PatientBLL = New PatientBLL
-        Dim result As Boolean
 
         Dim hospitalAddress As String = ""
 
@@ -81,8 +79,7 @@ Partial Class CRM_CRMPrint
         ' each database field in it was encoded on its own.
         _FileData = _FileData.Replace("[HospitalAddress]", hospitalAddress)
 
-        result = True
-        Return result
+        Return True
     End Function
 
     Public Sub GetPendingBill()
@@ -160,8 +157,6 @@ Partial Class CRM_CRMPrint
             ' prints the hospital and patient header.
             If (dtCrm.Rows.Count > 0) Then
 
-                _sb.Clear()
-                _sb = New StringBuilder
                 _sb.AppendLine("<table id='tblStoreIssue' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 40px;text-align: center;'>")
                 _sb.AppendLine("<thead>")
                 'Row Header

@@ -87,9 +87,6 @@ Partial Class CRM_CRMPrint
             ' With no approval rows, sbInsurance stays empty and [Details] is replaced by an empty
             ' string.
             If (dtInsInfo.Rows.Count > 0) Then
-                sbInsurance.Clear()
-
-                sbInsurance = New StringBuilder
                 sbInsurance.AppendLine("<table id='tblStoreIssue' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 40px;text-align: center;'>")
                 sbInsurance.AppendLine("<thead>")
                 sbInsurance.AppendLine("<tr style='height: 32px;'>")

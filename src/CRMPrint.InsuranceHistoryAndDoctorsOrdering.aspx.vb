@@ -68,8 +68,6 @@ Partial Class CRM_CRMPrint
 
             _dt = _Dal.GetInsuranceHistory(Session("CRMPtno"), Session("HoCode"))
             If _dt.Rows.Count > 0 Then
-                sb.Clear()
-                sb = New System.Text.StringBuilder
                 sb.AppendLine("<table id='tblStoreIssue' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 40px;text-align: center;'>")
                 sb.AppendLine("<thead>")
                 sb.AppendLine("<tr style='height: 32px;'>")
@@ -264,8 +262,6 @@ Partial Class CRM_CRMPrint
 
             Html = Html.Replace("[REPOTITLE]", "All Doctors Ordering")
             If _dt.Rows.Count > 0 Then
-                sb.Clear()
-                sb = New System.Text.StringBuilder
                 sb.AppendLine("<table id='tblStoreIssue' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 40px;text-align: center;'>")
                 sb.AppendLine("<thead><th style='text-align:right;padding-right:4px;'>Sl No.</th>")
                 sb.AppendLine("<th style='text-align:left'>Bill Date </th>")

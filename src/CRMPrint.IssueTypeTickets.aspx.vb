@@ -57,8 +57,6 @@ Partial Class CRM_CRMPrint
                 ' On an empty result nothing is appended, so [Details] is replaced with an empty
                 ' string, and the template still prints with its dates and user name.
                 If Dt.Rows.Count > 0 Then
-                    sb.Clear()
-                    sb = New System.Text.StringBuilder
                     sb.AppendLine("<table id='tblIssuSummary' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 12px;text-align:left;font-size:8px'>")
                     sb.AppendLine("<thead id='thead1' style='background: #e3e2e2;width:32px'>")
                     sb.AppendLine("<tr style='height:32px'>")
@@ -270,8 +268,6 @@ Partial Class CRM_CRMPrint
                 ' Same encoding as the grouped branch, applied before any cell value reaches sb.
                 HtmlEncodeTextColumns(Dt)
                 If Dt.Rows.Count > 0 Then
-                    sb.Clear()
-                    sb = New System.Text.StringBuilder
 
                     sb.AppendLine("<div> <table style='margin-left: 1%;width:97%;padding-top:10px '>")
                     sb.AppendLine("   <tr style='text-align:left ;font-weight:bold;'>")

@@ -50,8 +50,6 @@ Partial Class CRM_CRMPrint
                 WhereCond = ""
                 objData = objCrm.GetTicketDetailsReports(frdate, ftodate, Inccond, WhereCond, Type)
                 If (objData.Rows.Count > 0) Then
-                    Strbuild.Clear()
-                    Strbuild = New StringBuilder
                     Strbuild.AppendLine("<table id='tblTaskSummary' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 12px;text-align:left;font-size:8px'>")
                     Strbuild.AppendLine("<thead id='thead1' style='background: #e3e2e2;width:32px'>")
                     Strbuild.AppendLine("<tr style='height:32px'>")
@@ -246,8 +244,6 @@ Partial Class CRM_CRMPrint
                 WhereCond = "AND CRMTICKETS.CP_CODE  ='" & Replace(Request("ddlValue"), "'", "''") & "' "
                 objData = objCrm.GetTicketDetailsReports(frdate, ftodate, Inccond, WhereCond, Type)
                 If (objData.Rows.Count > 0) Then
-                    Strbuild.Clear()
-                    Strbuild = New StringBuilder
                     Strbuild.AppendLine("<div> <table style='margin-left: 1%;width:97%;padding-top:10px '>")
                     Strbuild.AppendLine("   <tr style='text-align:left ;font-weight:bold;'>")
                     Strbuild.AppendLine(" <td style='width:4%'>Priority:</td>")

@@ -51,8 +51,6 @@ Partial Public Class CRM_CRMPrint
                 OPT = ""
                 dtTickL = crmObj.GetTicketDetailsReports(fdte, todte, RqType, OPT, Type)
                 If dtTickL.Rows.Count > 0 Then
-                    tasksum.Clear()
-                    tasksum = New StringBuilder
                     tasksum.AppendLine("<table id='tblTaskSummary' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 12px;text-align:left;font-size:8px'>")
                     tasksum.AppendLine("<thead id='thead1' style='background: #e3e2e2;width:32px'>")
                     tasksum.AppendLine("<tr style='height:32px'>")
@@ -235,8 +233,6 @@ Partial Public Class CRM_CRMPrint
                 OPT = "AND CRMTICKETS.CR_CODE ='" & Replace(Request("ddlValue"), "'", "''") & "' "
                 dtTickL = crmObj.GetTicketDetailsReports(fdte, todte, RqType, OPT, Type)
                 If dtTickL.Rows.Count > 0 Then
-                    tasksum.Clear()
-                    tasksum = New StringBuilder
                     tasksum.AppendLine("<div> <table style='margin-left: 1%;width:97%;padding-top:10px '>")
                     tasksum.AppendLine("   <tr style='text-align:left ;font-weight:bold;'>")
                     tasksum.AppendLine(" <td style='width:8%'>Request Type :</td>")

@@ -40,8 +40,6 @@ Partial Class CRM_CRMPrint
                 Searchstr = ""
                 dt = crmBLL.GetTicketDetailsReports(TskDate, ValueDate, TrackingNo, Searchstr, Type)
                 If dt.Rows.Count > 0 Then
-                    sbTask.Clear()
-                    sbTask = New StringBuilder()
                     sbTask.AppendLine("<table id='tblTaskSummary' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 12px;text-align:left;font-size:8px'>")
                     sbTask.AppendLine("<thead id='thead1' style='background: #e3e2e2;width:32px'>")
                     sbTask.AppendLine("<tr style='height:32px'>")
@@ -224,8 +222,6 @@ Partial Class CRM_CRMPrint
                 HospitalInformationIncReport(PrintStringTemplate, "P")
                 dt = crmBLL.GetTicketDetailsReports(TskDate, ValueDate, TrackingNo, Searchstr, Type)
                 If dt.Rows.Count > 0 Then
-                    sbTask.Clear()
-                    sbTask = New StringBuilder()
                     sbTask.AppendLine("<div> <table style='margin-left: 1%;width:97%;padding-top:10px '>")
                     sbTask.AppendLine("   <tr style='text-align:left ;font-weight:bold;'>")
 

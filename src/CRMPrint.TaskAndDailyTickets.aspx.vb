@@ -58,8 +58,6 @@ Partial Class CRM_CRMPrint
             ' With zero rows no table is built, and [Details] is later replaced with an empty
             ' string. The template is still filled and shown.
             If DtTickets.Rows.Count > 0 Then
-                strsub.Clear()
-                strsub = New StringBuilder()
                 ' Body cell widths are 2+6+11+43+10+8+10+5+5 = 100%. Keep the sum at 100 when
                 ' resizing a column.
                 strsub.AppendLine("<table id='tblTaskSummary' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 12px;text-align:left;font-size:8px'>")
@@ -344,8 +342,6 @@ Partial Class CRM_CRMPrint
             DtTickets = _crmbll.GetTicketDetailsReports(sttDate, endDate, "", "", "")
 
             If DtTickets.Rows.Count > 0 Then
-                strsub.Clear()
-                strsub = New StringBuilder()
                 strsub.AppendLine("<table id='tblDailyStatus' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 12px;text-align:left;font-size:8px'>")
                 strsub.AppendLine("<thead id='thead1' style='background: #e3e2e2;width:32px'>")
                 strsub.AppendLine("<tr style='height:32px'>")

@@ -36,7 +36,7 @@ Partial Class CRM_CRMPrint
                 ' If several detail rows come back, the last row's values are the ones printed.
                 For Each drDet As DataRow In dtPateintDetail.Rows
                     patientInfo.PtId = CStr(drDet("PtNo"))
-                    patientInfo.PtName = CStr(drDet("Salutation") & " " & drDet("PtFullName"))
+                    patientInfo.PtName = drDet("Salutation") & " " & drDet("PtFullName")
                     ' Any gender code other than "M" prints as Female.
                     patientInfo.PtGender = If(drDet("PtGender") = "M", "Male", "Female")
                     patientInfo.PtDob = If(Not IsDBNull(drDet("PtDOB")), New GenFunction().GetDateString(CDate(drDet("PtDOB")), "dd/MM/yyyy"), "")
@@ -83,8 +83,6 @@ Partial Class CRM_CRMPrint
             ' When the query returns no rows the table is never started, and [Details] is replaced
             ' by an empty string.
             If all_bill.Rows.Count > 0 Then
-                ssb.Clear()
-                ssb = New System.Text.StringBuilder
                 ' The header has eleven columns. Every data row and average row must write the
                 ' same number of cells to stay aligned.
                 ssb.AppendLine("<table id='tblStoreIssue' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 40px;text-align: center;'>")
@@ -513,13 +511,13 @@ Partial Class CRM_CRMPrint
             End If
             ' Patient fields are HTML-encoded here. [Details] receives the table markup as built,
             ' whose patient ID and name cells were already encoded.
-            dres = dres.Replace("[PatientID]", Server.HtmlEncode(Convert.ToString(patientInfo.PtId)))
-            dres = dres.Replace("[PatientName]", Server.HtmlEncode(Convert.ToString(patientInfo.PtName)))
-            dres = dres.Replace("[Gender]", Server.HtmlEncode(Convert.ToString(patientInfo.PtGender)))
-            dres = dres.Replace("[DOB]", Server.HtmlEncode(Convert.ToString(patientInfo.PtDob)))
-            dres = dres.Replace("[Address]", Server.HtmlEncode(Convert.ToString(patientInfo.PtAddress)))
-            dres = dres.Replace("[Mobile]", Server.HtmlEncode(Convert.ToString(patientInfo.PtMobile)))
-            dres = dres.Replace("[AGE]", Server.HtmlEncode(Convert.ToString(patientInfo.PtAge)))
+            dres = dres.Replace("[PatientID]", Server.HtmlEncode(patientInfo.PtId))
+            dres = dres.Replace("[PatientName]", Server.HtmlEncode(patientInfo.PtName))
+            dres = dres.Replace("[Gender]", Server.HtmlEncode(patientInfo.PtGender))
+            dres = dres.Replace("[DOB]", Server.HtmlEncode(patientInfo.PtDob))
+            dres = dres.Replace("[Address]", Server.HtmlEncode(patientInfo.PtAddress))
+            dres = dres.Replace("[Mobile]", Server.HtmlEncode(patientInfo.PtMobile))
+            dres = dres.Replace("[AGE]", Server.HtmlEncode(patientInfo.PtAge))
             dres = dres.Replace("[REPOTITLE]", "Patient Waiting Time Analysis")
             dres = dres.Replace("[Details]", ssb.ToString)
             ' The session user name is converted to proper case before encoding.

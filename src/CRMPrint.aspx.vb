@@ -89,7 +89,7 @@ Partial Public Class CRM_CRMPrint
                 dtpatient = objcrm.GetPatientDetails(strpatino)
                 For Each dr As DataRow In dtpatient.Rows
                     crmpatientinfo.PtId = CType(dr("PtNo"), String)
-                    crmpatientinfo.PtName = CType((dr("Salutation") & " " & dr("PtFullName")), String)
+                    crmpatientinfo.PtName = dr("Salutation") & " " & dr("PtFullName")
                     crmpatientinfo.PtGender = If(dr("PtGender") = "M", "Male", "Female")
                     crmpatientinfo.PtDob = If(IsDBNull(dr("PtDOB")) = False, New GenFunction().GetDateString(dr("PtDOB"), "dd/MM/yyyy"), "")
                     crmpatientinfo.PtAge = If(IsDBNull(dr("PtAge")) = False, dr("PtAge"), "")
@@ -187,7 +187,7 @@ Partial Public Class CRM_CRMPrint
                 dtpatient = objcrm.GetPatientDetails(strpatino)
                 For Each dr As DataRow In dtpatient.Rows
                     crmpatientinfo.PtId = CType(dr("PtNo"), String)
-                    crmpatientinfo.PtName = CType((dr("Salutation") & " " & dr("PtFullName")), String)
+                    crmpatientinfo.PtName = dr("Salutation") & " " & dr("PtFullName")
                     crmpatientinfo.PtGender = If(dr("PtGender") = "M", "Male", "Female")
                     crmpatientinfo.PtDob = If(IsDBNull(dr("PtDOB")) = False, New GenFunction().GetDateString(dr("PtDOB"), "dd/MM/yyyy"), "")
                     crmpatientinfo.PtAge = If(IsDBNull(dr("PtAge")) = False, dr("PtAge"), "")
@@ -215,8 +215,6 @@ Partial Public Class CRM_CRMPrint
 
 
             If dtReport.Rows.Count > 0 Then
-                tabledata.Clear()
-                tabledata = New StringBuilder
                 tabledata.AppendLine("<table id='tblStoreIssue' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 40px;text-align: center;'>")
                 tabledata.AppendLine("<thead>")
                 tabledata.AppendLine("<tr style='height: 32px;'>")
