@@ -19,7 +19,7 @@ Partial Class CRM_CRMPrint : Inherits System.Web.UI.Page
     ''' To show Department wise Task Details
     ''' </summary>
 
-    Private Sub DeprtmentwiseTickets()
+    Private Sub DepartmentwiseTickets()
         Try
             Dim pdtdata As New DataTable
             Dim prnthtm As String = ""

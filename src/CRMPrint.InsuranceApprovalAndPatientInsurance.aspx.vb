@@ -311,7 +311,7 @@ Partial Class CRM_CRMPrint
 
             ' Rows are looked up by the ptno argument, not by the session patient used for the
             ' header.
-            dtInsInfo = CrmBLL.GetPatientInsuranceInormation(ptno)
+            dtInsInfo = CrmBLL.GetPatientInsuranceInformation(ptno)
             ' With no policies, [Details] is replaced by an empty string.
             If (dtInsInfo.Rows.Count > 0) Then
                 sbInsurance.AppendLine("<table id='tblStoreIssue' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 40px;text-align: center;'>")

@@ -257,7 +257,7 @@ Partial Class CRM_CRMPrint
             HospitalInformationIncReport(Html, "P")
             ' The dates go in as to-date then from-date. Keep this order matched to the method's
             ' parameters.
-            _dt = _Dal.getAllDoctordrsOrdering(Session("CRMPtno"), todate, fromdate, Session("HoCode"))
+            _dt = _Dal.GetAllDoctorsOrdering(Session("CRMPtno"), todate, fromdate, Session("HoCode"))
 
 
             Html = Html.Replace("[REPOTITLE]", "All Doctors Ordering")

@@ -30,7 +30,7 @@ Partial Public Class CRM_CRMPrint
 
 
         ElseIf strPage = "LabortoryTATReport" Then
-            LabortoryTurnAroundTimeReport(Request("PT_NO"))
+            LaboratoryTurnAroundTimeReport(Request("PT_NO"))
             imgbtnclose.Visible = False
 
         ElseIf strPage = "PendingBillsAlert" Then
@@ -62,7 +62,7 @@ Partial Public Class CRM_CRMPrint
         ElseIf strPage = "Group" Then
             GroupwiseTickets()
         ElseIf strPage = "Dept" Then
-            DeprtmentwiseTickets()
+            DepartmentwiseTickets()
         ElseIf strPage = "Agent" Then
             AgentwiseTicket()
         ElseIf strPage = "Type" Then
@@ -76,7 +76,7 @@ Partial Public Class CRM_CRMPrint
     End Sub
 
 
-    Public Sub LabortoryTurnAroundTimeReport(ByVal ptno As String)
+    Public Sub LaboratoryTurnAroundTimeReport(ByVal ptno As String)
         Try
             Dim dtReport As New DataTable
             Dim strHTML As String = ""
@@ -113,7 +113,7 @@ Partial Public Class CRM_CRMPrint
             strHTML = Server.HtmlDecode(str2.ReadToEnd())
             str2.Close()
             HospitalInformationIncReport(strHTML, "P")
-            dtReport = objcrm.LabortortTatReportData(ptno, "")
+            dtReport = objcrm.LaboratoryTatReportData(ptno, "")
 
 
             If dtReport.Rows.Count > 0 Then

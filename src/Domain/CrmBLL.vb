@@ -17,7 +17,7 @@ Namespace Cylaza.Mediware.CAS.Domain
                          " visit_type AS VisitType FROM visit WHERE pt_no = @p0 AND ho_code = @p1 ORDER BY visit_time, vs_no", ptNo, hoCode)
         End Function
 
-        Public Function LabortortTatReportData(ByVal ptNo As String, ByVal hoCode As String) As DataTable
+        Public Function LaboratoryTatReportData(ByVal ptNo As String, ByVal hoCode As String) As DataTable
             Return Query("SELECT bm_no AS BM_NO, bill_date AS BMD_DATE, sample_accepted AS TSD_SMPACCEPTEDDT, result_entered AS TSD_ENTDATE," &
                          " result_checked AS TSD_CHECKDATE, delivered AS DELIVERYDate FROM lab_bill" &
                          " WHERE pt_no = @p0 AND (@p1 = '' OR ho_code = @p1) ORDER BY bill_date, bm_no", ptNo, hoCode)
@@ -37,7 +37,7 @@ Namespace Cylaza.Mediware.CAS.Domain
                          " FROM insurance_approval WHERE pt_no = @p0 AND ho_code = @p1 ORDER BY package_code, bill_date, id", ptNo, hoCode)
         End Function
 
-        Public Function GetPatientInsuranceInormation(ByVal ptNo As String) As DataTable
+        Public Function GetPatientInsuranceInformation(ByVal ptNo As String) As DataTable
             Return Query("SELECT company AS INSCOMPANY, policy_name AS POLICYNAME, scheme_name AS SCHEMENAME, policy_no AS INS_POLICYNO," &
                          " valid_to AS IND_PTO FROM insurance_policy WHERE pt_no = @p0 ORDER BY policy_no", ptNo)
         End Function
@@ -49,7 +49,7 @@ Namespace Cylaza.Mediware.CAS.Domain
                          " WHERE r.pt_no = @p0 AND r.ho_code = @p1 ORDER BY r.request_date, r.policy_no, r.id", ptNo, hoCode)
         End Function
 
-        Public Function getAllDoctordrsOrdering(ByVal ptNo As String, ByVal toDate As Date, ByVal fromDate As Date, ByVal hoCode As String) As DataTable
+        Public Function GetAllDoctorsOrdering(ByVal ptNo As String, ByVal toDate As Date, ByVal fromDate As Date, ByVal hoCode As String) As DataTable
             Return Query("SELECT row_number() OVER (ORDER BY bill_date, bill_no, id) AS ""Sl No"", bill_date AS BMD_DATE, doctor_name AS ""Doctor""," &
                          " procedure_name AS ""Procedure"", gross AS ""Gross Amount"", discount AS ""Discount"", amount AS ""Net Amount""," &
                          " CASE WHEN patient_type = 'IP' THEN qty ELSE 0 END AS ""IP Qty"", CASE WHEN patient_type = 'OP' THEN qty ELSE 0 END AS ""OP Qty""" &
