@@ -15,64 +15,64 @@ Partial Class CRM_CRMPrint
         '''' Read Hospital
         Dim _OpCon As OpConsultDto = New OpConsultDto
         Dim OpConBll As OpConsultBLL = New OpConsultBLL
-        Dim Dr As DataTable
+        Dim dtHospital As DataTable
         Dim _HospitalBll As HospitalBLL
         _HospitalBll = New HospitalBLL
-        Dr = _HospitalBll.RetrieveAsDt
+        dtHospital = _HospitalBll.RetrieveAsDt
 
         Dim _PtBll As PatientBLL = New PatientBLL
 
         Dim hospitalAddress As String = ""
 
-        _FileData = _FileData.Replace("[HospitalName]", Server.HtmlEncode(Dr.Rows(0).Item("HospitalName")))
+        _FileData = _FileData.Replace("[HospitalName]", Server.HtmlEncode(dtHospital.Rows(0).Item("HospitalName")))
 
         'Hospital Address
-        If Not IsDBNull(Dr.Rows(0).Item("HospitalAddress1")) Then
-            hospitalAddress = Server.HtmlEncode(Dr.Rows(0).Item("HospitalAddress1"))
+        If Not IsDBNull(dtHospital.Rows(0).Item("HospitalAddress1")) Then
+            hospitalAddress = Server.HtmlEncode(dtHospital.Rows(0).Item("HospitalAddress1"))
         End If
-        If Not IsDBNull(Dr.Rows(0).Item("HospitalAddress2")) Then
+        If Not IsDBNull(dtHospital.Rows(0).Item("HospitalAddress2")) Then
             ' Each part after the first is joined with a space and followed by a clear div. For
             ' example, "12 Main St" and "Ward B" give "12 Main St Ward B<div
             ' class='clear'></div>".
             If hospitalAddress.Trim.Length > 0 Then
-                hospitalAddress = hospitalAddress & " " & Server.HtmlEncode(Dr.Rows(0).Item("HospitalAddress2")) & "<div class='clear'></div>"
+                hospitalAddress = hospitalAddress & " " & Server.HtmlEncode(dtHospital.Rows(0).Item("HospitalAddress2")) & "<div class='clear'></div>"
             Else
-                hospitalAddress = Server.HtmlEncode(Dr.Rows(0).Item("HospitalAddress2"))
+                hospitalAddress = Server.HtmlEncode(dtHospital.Rows(0).Item("HospitalAddress2"))
             End If
         End If
         If processType.Length > 0 Then
-            If Not IsDBNull(Dr.Rows(0).Item("HospitalAddress3")) Then
+            If Not IsDBNull(dtHospital.Rows(0).Item("HospitalAddress3")) Then
                 If hospitalAddress.Trim.Length > 0 Then
-                    hospitalAddress = hospitalAddress & " " & Server.HtmlEncode(Dr.Rows(0).Item("HospitalAddress3")) & "<div class='clear'></div>"
+                    hospitalAddress = hospitalAddress & " " & Server.HtmlEncode(dtHospital.Rows(0).Item("HospitalAddress3")) & "<div class='clear'></div>"
                 Else
-                    hospitalAddress = Server.HtmlEncode(Dr.Rows(0).Item("HospitalAddress3"))
+                    hospitalAddress = Server.HtmlEncode(dtHospital.Rows(0).Item("HospitalAddress3"))
                 End If
             End If
-            If Not IsDBNull(Dr.Rows(0).Item("HospitalAddress4")) Then
+            If Not IsDBNull(dtHospital.Rows(0).Item("HospitalAddress4")) Then
                 If hospitalAddress.Trim.Length > 0 Then
-                    hospitalAddress = hospitalAddress & " " & Server.HtmlEncode(Dr.Rows(0).Item("HospitalAddress4")) & "<div class='clear'></div>"
+                    hospitalAddress = hospitalAddress & " " & Server.HtmlEncode(dtHospital.Rows(0).Item("HospitalAddress4")) & "<div class='clear'></div>"
                 Else
-                    hospitalAddress = Server.HtmlEncode(Dr.Rows(0).Item("HospitalAddress4"))
+                    hospitalAddress = Server.HtmlEncode(dtHospital.Rows(0).Item("HospitalAddress4"))
                 End If
             End If
 
         End If
-        If Not IsDBNull(Dr.Rows(0).Item("HospitalPhone")) Then
+        If Not IsDBNull(dtHospital.Rows(0).Item("HospitalPhone")) Then
             If hospitalAddress.Trim.Length > 0 Then
-                hospitalAddress = hospitalAddress & "Phone : " & Server.HtmlEncode(Dr.Rows(0).Item("HospitalPhone")) & "<div class='clear'></div>"
+                hospitalAddress = hospitalAddress & "Phone : " & Server.HtmlEncode(dtHospital.Rows(0).Item("HospitalPhone")) & "<div class='clear'></div>"
             Else
                 ' When the phone is the first part, it is preceded by a line break instead of a
                 ' clear div.
-                hospitalAddress = "<br/>Phone: " & Server.HtmlEncode(Dr.Rows(0).Item("HospitalPhone"))
+                hospitalAddress = "<br/>Phone: " & Server.HtmlEncode(dtHospital.Rows(0).Item("HospitalPhone"))
             End If
         End If
 
-        If Not IsDBNull(Dr.Rows(0).Item("HospitalEmail")) Then
+        If Not IsDBNull(dtHospital.Rows(0).Item("HospitalEmail")) Then
             If hospitalAddress.Trim.Length > 0 Then
-                hospitalAddress = hospitalAddress & " Email : " & Server.HtmlEncode(Dr.Rows(0).Item("HospitalEmail")) & "<div class='clear'></div>"
+                hospitalAddress = hospitalAddress & " Email : " & Server.HtmlEncode(dtHospital.Rows(0).Item("HospitalEmail")) & "<div class='clear'></div>"
             Else
 
-                hospitalAddress = "Email : " & Server.HtmlEncode(Dr.Rows(0).Item("HospitalEmail"))
+                hospitalAddress = "Email : " & Server.HtmlEncode(dtHospital.Rows(0).Item("HospitalEmail"))
             End If
         End If
         ' hospitalAddress already holds markup (clear divs, line break), so it goes in unencoded;
@@ -85,26 +85,26 @@ Partial Class CRM_CRMPrint
     Public Sub GetPendingBill()
         Try
             Dim dtCrm As New DataTable
-            Dim strpraway As String = ""
+            Dim _html As String = ""
 
             Dim _CrmBll As CrmBLL = New CrmBLL()
 
             Dim _sb As New StringBuilder
-            Dim usaprafilepath As FileInfo
-            Dim usaprastreamreader As StreamReader
-            Dim _path, _ipno As String
+            Dim _layoutFile As FileInfo
+            Dim _layoutReader As StreamReader
+            Dim _path, _ptno, _mobile As String
             Dim rowno As Integer = 0
             Dim _row As DataRow
 
             Dim dtPatient As New DataTable
             Dim _crm As New CrmPatientInfo()
 
-            ' A missing session value leaves _ipno as Nothing, so the Trim below throws and the
+            ' A missing session value leaves _ptno as Nothing, so the Trim below throws and the
             ' Catch reports "Print Failed".
-            _ipno = Session("CRMPtno")
+            _ptno = Session("CRMPtno")
 
-            If _ipno.Trim.Length > 0 Then
-                dtPatient = _CrmBll.GetPatientDetails(_ipno)
+            If _ptno.Trim.Length > 0 Then
+                dtPatient = _CrmBll.GetPatientDetails(_ptno)
                 ' Each row overwrites _crm, so the last row returned wins. With no rows, _crm is
                 ' left as constructed.
                 For Each _row In dtPatient.Rows
@@ -121,16 +121,16 @@ Partial Class CRM_CRMPrint
                     ' numbers present you get "phone Mob:mobile". With only one, that number alone
                     ' is shown. With neither, the mobile text or "" is used.
                     If (_row.Item("PtPhone").ToString.Trim.Length > 0 And _row.Item("PtMobile").ToString.Trim.Length > 0) Then
-                        _path = _row.Item("PtPhone") & " Mob:" & _row.Item("PtMobile")
+                        _mobile = _row.Item("PtPhone") & " Mob:" & _row.Item("PtMobile")
                     ElseIf (_row.Item("PtPhone").ToString.Trim.Length <= 0 And _row.Item("PtMobile").ToString.Trim.Length > 0) Then
-                        _path = _row.Item("PtMobile")
+                        _mobile = _row.Item("PtMobile")
                     ElseIf (_row.Item("PtPhone").ToString.Trim.Length > 0 And _row.Item("PtMobile").ToString.Trim.Length <= 0) Then
-                        _path = _row.Item("PtPhone")
+                        _mobile = _row.Item("PtPhone")
                     Else
-                        _path = If(IsDBNull(_row.Item("PtMobile")), "", _row.Item("PtMobile"))
+                        _mobile = If(IsDBNull(_row.Item("PtMobile")), "", _row.Item("PtMobile"))
                     End If
 
-                    _crm.PtMobile = _path
+                    _crm.PtMobile = _mobile
 
                 Next
             End If
@@ -138,19 +138,19 @@ Partial Class CRM_CRMPrint
 
             '   Read Html File            
             _path = Server.MapPath("~") & "/CRM/html/"
-            usaprafilepath = New FileInfo(_path & "PrintReportLayout.html")
+            _layoutFile = New FileInfo(_path & "PrintReportLayout.html")
 
-            usaprastreamreader = usaprafilepath.OpenText()
+            _layoutReader = _layoutFile.OpenText()
             ' The layout is HTML-decoded before any placeholder is filled, so entity-escaped
             ' markup in the template becomes live markup and decoding never touches the values
             ' inserted later.
-            strpraway = Server.HtmlDecode(usaprastreamreader.ReadToEnd())
-            usaprastreamreader.Close()
+            _html = Server.HtmlDecode(_layoutReader.ReadToEnd())
+            _layoutReader.Close()
 
-            HospitalInformationIncReport(strpraway, "P")
+            HospitalInformationIncReport(_html, "P")
 
 
-            ' The session values are read again here instead of using _ipno.
+            ' The session values are read again here instead of using _ptno.
             dtCrm = _CrmBll.LoadPendingBills(Session("CRMPtno"), Session("HoCode"))
 
             ' With no pending bills, _sb stays empty, so [Details] becomes "" and the page still
@@ -252,24 +252,24 @@ Partial Class CRM_CRMPrint
                 _sb.AppendLine("</table>")
             End If
 
-            strpraway = strpraway.Replace("[PatientID]", Server.HtmlEncode(_crm.PtId))
-            strpraway = strpraway.Replace("[PatientName]", Server.HtmlEncode(_crm.PtName))
+            _html = _html.Replace("[PatientID]", Server.HtmlEncode(_crm.PtId))
+            _html = _html.Replace("[PatientName]", Server.HtmlEncode(_crm.PtName))
             ' Gender is not encoded because it can only be the literal "Male" or "Female".
-            strpraway = strpraway.Replace("[Gender]", _crm.PtGender)
-            strpraway = strpraway.Replace("[DOB]", Server.HtmlEncode(_crm.PtDob))
-            strpraway = strpraway.Replace("[Address]", Server.HtmlEncode(_crm.PtAddress))
-            strpraway = strpraway.Replace("[Mobile]", Server.HtmlEncode(_crm.PtMobile))
-            strpraway = strpraway.Replace("[AGE]", Server.HtmlEncode(_crm.PtAge))
+            _html = _html.Replace("[Gender]", _crm.PtGender)
+            _html = _html.Replace("[DOB]", Server.HtmlEncode(_crm.PtDob))
+            _html = _html.Replace("[Address]", Server.HtmlEncode(_crm.PtAddress))
+            _html = _html.Replace("[Mobile]", Server.HtmlEncode(_crm.PtMobile))
+            _html = _html.Replace("[AGE]", Server.HtmlEncode(_crm.PtAge))
 
-            strpraway = strpraway.Replace("[REPOTITLE]", "Pending Bills Alert")
+            _html = _html.Replace("[REPOTITLE]", "Pending Bills Alert")
 
             ' The table markup is inserted raw; every cell value was encoded as it was appended.
-            strpraway = strpraway.Replace("[Details]", _sb.ToString)
+            _html = _html.Replace("[Details]", _sb.ToString)
 
-            strpraway = strpraway.Replace("[UserName]", Server.HtmlEncode(StrConv(Session("UserName"), VbStrConv.ProperCase)))
+            _html = _html.Replace("[UserName]", Server.HtmlEncode(StrConv(Session("UserName"), VbStrConv.ProperCase)))
             ' Upper-casing turns the month abbreviation from the format into capitals.
-            strpraway = strpraway.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Date.Now, "dd-MMM-yyyy"), VbStrConv.Uppercase))
-            PrintAreaDiv.InnerHtml = strpraway
+            _html = _html.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Date.Now, "dd-MMM-yyyy"), VbStrConv.Uppercase))
+            PrintAreaDiv.InnerHtml = _html
             ' The page runs inside a parent frame that owns these elements. The main area is shown
             ' and the loader hidden only after the content is set.
             _genfun.RunScript(Me, "window.parent.$('#DivMainPage').css('display','');", True)
