@@ -14,7 +14,6 @@ Partial Class CRM_CRMPrint
         Try
             Dim ds As DataTable = New DataTable
             Dim sHead As String = ""
-            Dim Details As String = ""
             Dim dFrom As Date
             Dim dTo As Date
             Dim Crmbll As New CrmBLL()
@@ -43,9 +42,9 @@ Partial Class CRM_CRMPrint
             ' unchanged.
             If Request("Type") = "Agent" And Request("ddlValue") = "ALL" Then
                 HospitalInformationIncReport(sHead, "P")
-                Dim SubTyp As String = ""
+                Dim Condition As String = ""
                 ddlvalue = ""
-                ds = Crmbll.GetTicketDetailsReports(dFrom, dTo, ddlvalue, SubTyp, RptType)
+                ds = Crmbll.GetTicketDetailsReports(dFrom, dTo, ddlvalue, Condition, RptType)
                 ' Text columns must be encoded here, before any row value is concatenated into
                 ' markup. The loops below append string values raw and rely on this step.
                 HtmlEncodeTextColumns(ds)
@@ -204,9 +203,9 @@ Partial Class CRM_CRMPrint
 
             Else
                 HospitalInformationIncReport(sHead, "P")
-                Dim SubTyp As String = ""
+                Dim Condition As String = ""
                 ddlvalue = Request("ddlValue")
-                ds = Crmbll.GetTicketDetailsReports(dFrom, dTo, ddlvalue, SubTyp, RptType)
+                ds = Crmbll.GetTicketDetailsReports(dFrom, dTo, ddlvalue, Condition, RptType)
                 HtmlEncodeTextColumns(ds)
                 ' With no rows, sbPrintRslt stays empty and [Details] is replaced with an empty
                 ' string. The page then prints only the template header.

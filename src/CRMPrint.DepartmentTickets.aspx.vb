@@ -26,13 +26,13 @@ Partial Class CRM_CRMPrint : Inherits System.Web.UI.Page
             Dim bll As New CrmBLL()
             Dim strbuild As New StringBuilder
             Dim i As Integer = 0
-            Dim groupcodestr, fsts, date_Str As String
+            Dim groupcodestr, condition, agentCode As String
             Dim path As String
-            Dim strVal As String = ""
+            Dim reportType As String = ""
 
             groupcodestr = ""
-            fsts = ""
-            date_Str = ""
+            condition = ""
+            agentCode = ""
             path = Server.MapPath("~") & "/CRM/html/"
             Dim fInfo As New FileInfo(path & "PrintCRMReport.html")
             Dim r As StreamReader = fInfo.OpenText()
@@ -45,13 +45,13 @@ Partial Class CRM_CRMPrint : Inherits System.Web.UI.Page
             todate = Request("ToDt")
             _genfun.ConvertToDate(fdate, fd, "dd/MM/yyyy")
             _genfun.ConvertToDate(todate, td, "dd/MM/yyyy")
-            strVal = Request("Type")
+            reportType = Request("Type")
             If Request("Type") = "Dept" And Request("ddlValue") = "ALL" Then
                 HospitalInformationIncReport(prnthtm, "P")
 
-                fsts = ""
+                condition = ""
 
-                pdtdata = bll.GetTicketDetailsReports(fd, td, date_Str, fsts, strVal)
+                pdtdata = bll.GetTicketDetailsReports(fd, td, agentCode, condition, reportType)
                 If pdtdata.Rows.Count > 0 Then
                     strbuild.AppendLine("<table id='tblTaskSummary' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 12px;text-align:left;font-size:8px'>")
                     strbuild.AppendLine("<thead id='thead1' style='background: #e3e2e2;width:32px'>")
@@ -232,9 +232,9 @@ Partial Class CRM_CRMPrint : Inherits System.Web.UI.Page
 
             Else
 
-                fsts = "AND CRMTICKETS.GR_CODE ='" & Replace(Request("ddlValue"), "'", "''") & "' "
+                condition = "AND CRMTICKETS.GR_CODE ='" & Replace(Request("ddlValue"), "'", "''") & "' "
                 HospitalInformationIncReport(prnthtm, "P")
-                pdtdata = bll.GetTicketDetailsReports(fd, td, date_Str, fsts, strVal)
+                pdtdata = bll.GetTicketDetailsReports(fd, td, agentCode, condition, reportType)
                 If pdtdata.Rows.Count > 0 Then
                     strbuild.AppendLine("<div> <table style='margin-left: 1%;width:97%;padding-top:10px '>")
                     strbuild.AppendLine("   <tr style='text-align:left ;font-weight:bold;'>")

@@ -24,7 +24,7 @@ Partial Public Class CRM_CRMPrint
             Dim slno = 0
             Dim _SG_CODE As String = ""
             Dim filter As String = ""
-            Dim status As String = ""
+            Dim agentCode As String = ""
             Dim filterPath As String
             filterPath = Server.MapPath("~") & "/CRM/html/"
             Dim fl_info As New System.IO.FileInfo(filterPath & "PrintCRMReport.html")
@@ -43,7 +43,7 @@ Partial Public Class CRM_CRMPrint
                 HospitalInformationIncReport(htmlstring, "P")
                 filter = ""
 
-                _dt = _crm.GetTicketDetailsReports(_fromDate, _toDate, status, filter, type)
+                _dt = _crm.GetTicketDetailsReports(_fromDate, _toDate, agentCode, filter, type)
                 If _dt.Rows.Count > 0 Then
                     strHtml.AppendLine("<table id='tblTaskSummary' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 12px;text-align:left;font-size:8px'>")
                     strHtml.AppendLine("<thead id='thead1' style='background: #e3e2e2;width:32px'>")
@@ -218,7 +218,7 @@ Partial Public Class CRM_CRMPrint
             Else
                 filter = "AND CRMTICKETS.SG_CODE ='" & Replace(Request("ddlValue"), "'", "''") & "' "
                 HospitalInformationIncReport(htmlstring, "P")
-                _dt = _crm.GetTicketDetailsReports(_fromDate, _toDate, status, filter, type)
+                _dt = _crm.GetTicketDetailsReports(_fromDate, _toDate, agentCode, filter, type)
 
                 If _dt.Rows.Count > 0 Then
                     strHtml.AppendLine("<div> <table style='margin-left: 1%;width:97%;padding-top:10px '>")

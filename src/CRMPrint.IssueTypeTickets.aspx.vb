@@ -22,8 +22,8 @@ Partial Class CRM_CRMPrint
             Dim Count As Integer = 0
             Dim StrTicketType As String = ""
             Dim StrFilter As String = ""
-            Dim OrderNoNew As String = ""
-            Dim Userfullname As String
+            Dim AgentCode As String = ""
+            Dim ReportType As String
             Dim file As String
             Dim sr As StreamReader
             ' The template is resolved under the application root, so the page works from any
@@ -44,13 +44,13 @@ Partial Class CRM_CRMPrint
             _genfun.ConvertToDate(todate, ToDt, "dd/MM/yyyy")
             ' This takes the Type query value and passes it to GetTicketDetailsReports as its last
             ' argument.
-            Userfullname = Request("Type")
+            ReportType = Request("Type")
             ' A grouped list of all types is produced only when Type is "Type" and ddlValue is
             ' "ALL". Any other combination takes the single-type branch and filters on ddlValue.
             If Request("Type") = "Type" And Request("ddlValue") = "ALL" Then
                 HospitalInformationIncReport(StrHtml, "P")
                 StrFilter = ""
-                Dt = objcrmbll.GetTicketDetailsReports(frmDt, ToDt, OrderNoNew, StrFilter, Userfullname)
+                Dt = objcrmbll.GetTicketDetailsReports(frmDt, ToDt, AgentCode, StrFilter, ReportType)
                 ' Must run before the loop below, which appends cell values without any further
                 ' encoding.
                 HtmlEncodeTextColumns(Dt)
@@ -264,7 +264,7 @@ Partial Class CRM_CRMPrint
                 ' Single quotes in ddlValue are doubled so the value stays inside the quoted
                 ' literal of this filter text. For example, O'B becomes 'O''B'.
                 StrFilter = "AND CRMTICKETS.PFOP_SLNO ='" & Replace(Request("ddlValue"), "'", "''") & "' "
-                Dt = objcrmbll.GetTicketDetailsReports(frmDt, ToDt, OrderNoNew, StrFilter, Userfullname)
+                Dt = objcrmbll.GetTicketDetailsReports(frmDt, ToDt, AgentCode, StrFilter, ReportType)
                 ' Same encoding as the grouped branch, applied before any cell value reaches sb.
                 HtmlEncodeTextColumns(Dt)
                 If Dt.Rows.Count > 0 Then

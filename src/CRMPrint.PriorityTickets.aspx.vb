@@ -22,9 +22,9 @@ Partial Class CRM_CRMPrint
             Dim Strbuild As StringBuilder = New StringBuilder()
             Dim i4 As Integer = 0
 
-            Dim PatientCode As String = ""
+            Dim PriorityCode As String = ""
             Dim WhereCond As String = ""
-            Dim Inccond As String = ""
+            Dim AgentCode As String = ""
 
 
             Dim strpath As String
@@ -48,7 +48,7 @@ Partial Class CRM_CRMPrint
 
                 HospitalInformationIncReport(html, "P")
                 WhereCond = ""
-                objData = objCrm.GetTicketDetailsReports(frdate, ftodate, Inccond, WhereCond, Type)
+                objData = objCrm.GetTicketDetailsReports(frdate, ftodate, AgentCode, WhereCond, Type)
                 If (objData.Rows.Count > 0) Then
                     Strbuild.AppendLine("<table id='tblTaskSummary' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 12px;text-align:left;font-size:8px'>")
                     Strbuild.AppendLine("<thead id='thead1' style='background: #e3e2e2;width:32px'>")
@@ -87,7 +87,7 @@ Partial Class CRM_CRMPrint
                     Strbuild.Append("</thead>")
 
                     For Each R1 As DataRow In objData.Rows
-                        If (PatientCode <> R1("CP_CODE").ToString()) Then
+                        If (PriorityCode <> R1("CP_CODE").ToString()) Then
                             Strbuild.AppendLine("<tr style='font-weight:bold' >")
                             If IsDBNull(R1("CPC_PRIORITY")) = False Then
                                 Strbuild.AppendLine("<td Style='text-align: left;padding:5px 0px 5px 5px; background-color: #F5EEE3;' colspan='10'><h3>Priority : " & HtmlText(R1("CPC_PRIORITY")) & "</h3></td>")
@@ -234,7 +234,7 @@ Partial Class CRM_CRMPrint
                             Strbuild.AppendLine("</tr>")
                         End If
 
-                        PatientCode = R1("CP_CODE").ToString()
+                        PriorityCode = R1("CP_CODE").ToString()
                     Next
                     Strbuild.AppendLine("</table>")
                 End If
@@ -242,7 +242,7 @@ Partial Class CRM_CRMPrint
 
                 HospitalInformationIncReport(html, "P")
                 WhereCond = "AND CRMTICKETS.CP_CODE  ='" & Replace(Request("ddlValue"), "'", "''") & "' "
-                objData = objCrm.GetTicketDetailsReports(frdate, ftodate, Inccond, WhereCond, Type)
+                objData = objCrm.GetTicketDetailsReports(frdate, ftodate, AgentCode, WhereCond, Type)
                 If (objData.Rows.Count > 0) Then
                     Strbuild.AppendLine("<div> <table style='margin-left: 1%;width:97%;padding-top:10px '>")
                     Strbuild.AppendLine("   <tr style='text-align:left ;font-weight:bold;'>")

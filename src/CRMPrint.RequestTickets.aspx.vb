@@ -29,8 +29,8 @@ Partial Public Class CRM_CRMPrint
             Dim tasksum As New StringBuilder
             Dim tskcount As Integer = 0
             Dim CRCode As String = ""
-            Dim OPT As String = ""
-            Dim RqType As String = ""
+            Dim Condition As String = ""
+            Dim AgentCode As String = ""
             Dim path As String
             path = Server.MapPath("~") + "/CRM/html/"
             Dim file As IO.FileInfo = New IO.FileInfo(path & "PrintCRMReport.html")
@@ -48,8 +48,8 @@ Partial Public Class CRM_CRMPrint
             _genfun.ConvertToDate(todate, todte, "dd/MM/yyyy")
             If Request("Type") = "Request" And Request("ddlValue") = "ALL" Then
                 Me.HospitalInformationIncReport(template, "P")
-                OPT = ""
-                dtTickL = crmObj.GetTicketDetailsReports(fdte, todte, RqType, OPT, Type)
+                Condition = ""
+                dtTickL = crmObj.GetTicketDetailsReports(fdte, todte, AgentCode, Condition, Type)
                 If dtTickL.Rows.Count > 0 Then
                     tasksum.AppendLine("<table id='tblTaskSummary' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 12px;text-align:left;font-size:8px'>")
                     tasksum.AppendLine("<thead id='thead1' style='background: #e3e2e2;width:32px'>")
@@ -230,8 +230,8 @@ Partial Public Class CRM_CRMPrint
                 End If
             Else
                 Me.HospitalInformationIncReport(template, "P")
-                OPT = "AND CRMTICKETS.CR_CODE ='" & Replace(Request("ddlValue"), "'", "''") & "' "
-                dtTickL = crmObj.GetTicketDetailsReports(fdte, todte, RqType, OPT, Type)
+                Condition = "AND CRMTICKETS.CR_CODE ='" & Replace(Request("ddlValue"), "'", "''") & "' "
+                dtTickL = crmObj.GetTicketDetailsReports(fdte, todte, AgentCode, Condition, Type)
                 If dtTickL.Rows.Count > 0 Then
                     tasksum.AppendLine("<div> <table style='margin-left: 1%;width:97%;padding-top:10px '>")
                     tasksum.AppendLine("   <tr style='text-align:left ;font-weight:bold;'>")

@@ -15,19 +15,19 @@ Partial Class CRM_CRMPrint
         Try
             Dim dt As DataTable = New DataTable()
             Dim PrintStringTemplate As String = ""
-            Dim ValueDate As DateTime
-            Dim TskDate As DateTime
+            Dim EndDate As DateTime
+            Dim StartDate As DateTime
             Dim crmBLL As CrmBLL = New CrmBLL
             Dim sbTask As StringBuilder = New StringBuilder()
             Dim ir As Integer = 0
             Dim TskId As String = ""
-            Dim Searchstr As String = ""
-            Dim TrackingNo As String = ""
+            Dim Condition As String = ""
+            Dim AgentCode As String = ""
             fdate = Request("FrmDt")
             todate = Request("ToDt")
             Dim FilePath As String
-            _genfun.ConvertToDate(fdate, TskDate, "dd/MM/yyyy")
-            _genfun.ConvertToDate(todate, ValueDate, "dd/MM/yyyy")
+            _genfun.ConvertToDate(fdate, StartDate, "dd/MM/yyyy")
+            _genfun.ConvertToDate(todate, EndDate, "dd/MM/yyyy")
             Dim Type As String
             Type = Request("Type")
             FilePath = Server.MapPath("~") + "/CRM/html/"
@@ -37,8 +37,8 @@ Partial Class CRM_CRMPrint
             stream.Close()
             If Request("Type") = "Status" And Request("ddlValue") = "ALL" Then
                 HospitalInformationIncReport(PrintStringTemplate, "P")
-                Searchstr = ""
-                dt = crmBLL.GetTicketDetailsReports(TskDate, ValueDate, TrackingNo, Searchstr, Type)
+                Condition = ""
+                dt = crmBLL.GetTicketDetailsReports(StartDate, EndDate, AgentCode, Condition, Type)
                 If dt.Rows.Count > 0 Then
                     sbTask.AppendLine("<table id='tblTaskSummary' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 12px;text-align:left;font-size:8px'>")
                     sbTask.AppendLine("<thead id='thead1' style='background: #e3e2e2;width:32px'>")
@@ -218,9 +218,9 @@ Partial Class CRM_CRMPrint
                     sbTask.AppendLine("</table>")
                 End If
             Else
-                Searchstr = "AND CRMTICKETS.TSC_ID ='" & Replace(Request("ddlValue"), "'", "''") & "' "
+                Condition = "AND CRMTICKETS.TSC_ID ='" & Replace(Request("ddlValue"), "'", "''") & "' "
                 HospitalInformationIncReport(PrintStringTemplate, "P")
-                dt = crmBLL.GetTicketDetailsReports(TskDate, ValueDate, TrackingNo, Searchstr, Type)
+                dt = crmBLL.GetTicketDetailsReports(StartDate, EndDate, AgentCode, Condition, Type)
                 If dt.Rows.Count > 0 Then
                     sbTask.AppendLine("<div> <table style='margin-left: 1%;width:97%;padding-top:10px '>")
                     sbTask.AppendLine("   <tr style='text-align:left ;font-weight:bold;'>")
@@ -339,8 +339,8 @@ Partial Class CRM_CRMPrint
             End If
             PrintStringTemplate = PrintStringTemplate.Replace("[FromDate]", HtmlText(fdate))
             PrintStringTemplate = PrintStringTemplate.Replace("[ToDate]", HtmlText(todate))
-            _genfun.ConvertToDate(fdate, TskDate, "dd/MM/yyyy")
-            _genfun.ConvertToDate(todate, ValueDate, "dd/MM/yyyy")
+            _genfun.ConvertToDate(fdate, StartDate, "dd/MM/yyyy")
+            _genfun.ConvertToDate(todate, EndDate, "dd/MM/yyyy")
 
             PrintStringTemplate = PrintStringTemplate.Replace("[REPOTITLE]", "Status Wise")
             PrintStringTemplate = PrintStringTemplate.Replace("[UserName]", HtmlText(StrConv(Session("UserName"), vbProperCase)))

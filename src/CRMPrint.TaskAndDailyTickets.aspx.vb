@@ -24,7 +24,7 @@ Partial Class CRM_CRMPrint
             Dim _crmbll As New CrmBLL()
             Dim strsub As New StringBuilder()
             Dim Ticketcount As Integer = 0
-            Dim crditdate As String = ""
+            Dim previousDate As String = ""
             Dim sttDate, endDate As Date
             Dim srvpthtml As String
             Dim fileHtml As System.IO.FileInfo
@@ -106,7 +106,7 @@ Partial Class CRM_CRMPrint
                     ' arrive ordered by TSD_DATE; a date that reappears after another date gets a
                     ' second header. Dates are compared as dd/MM/yyyy strings, so rows with
                     ' different times on the same day stay in one group.
-                    If (crditdate <> _genfun.GetDateString(CType(_rowTick.Item("TSD_DATE"), Date), "dd/MM/yyyy")) Then
+                    If (previousDate <> _genfun.GetDateString(CType(_rowTick.Item("TSD_DATE"), Date), "dd/MM/yyyy")) Then
 
                         strsub.AppendLine("<tr style='font-weight:bold' >")
 
@@ -283,7 +283,7 @@ Partial Class CRM_CRMPrint
 
                     ' Set after every row, so the next row is compared with this one. It starts as
                     ' "", so the first row always opens a date group.
-                    crditdate = _genfun.GetDateString(CType(_rowTick.Item("TSD_DATE"), Date), "dd/MM/yyyy")
+                    previousDate = _genfun.GetDateString(CType(_rowTick.Item("TSD_DATE"), Date), "dd/MM/yyyy")
 
                 Next
 
