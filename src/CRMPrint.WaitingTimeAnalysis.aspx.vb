@@ -22,19 +22,19 @@ Partial Class CRM_CRMPrint
     ''' </summary>
     Public Sub PatientWiseTimeAnalysisReport()
         Try
-            Dim all_bill As New DataTable
-            Dim dres As String = ""
+            Dim dtReport As New DataTable
+            Dim strHTML As String = ""
             Dim cr As New CrmBLL
             Dim ssb As New System.Text.StringBuilder
             Dim IsDateDiff As Boolean = False
-            Dim dtPateintDetail As New DataTable
+            Dim dtPatientDetail As New DataTable
             Dim patientInfo As New CrmPatientInfo
 
             Dim strPatient As String = CStr(Session("CRMPtno"))
             If strPatient.Trim.Length > 0 Then
-                dtPateintDetail = cr.GetPatientDetails(strPatient)
+                dtPatientDetail = cr.GetPatientDetails(strPatient)
                 ' If several detail rows come back, the last row's values are the ones printed.
-                For Each drDet As DataRow In dtPateintDetail.Rows
+                For Each drDet As DataRow In dtPatientDetail.Rows
                     patientInfo.PtId = CStr(drDet("PtNo"))
                     patientInfo.PtName = drDet("Salutation") & " " & drDet("PtFullName")
                     ' Any gender code other than "M" prints as Female.
@@ -57,10 +57,10 @@ Partial Class CRM_CRMPrint
             Dim reader As StreamReader = fi.OpenText()
             ' The template is HTML-decoded after reading, so entity-encoded markup in the file
             ' becomes live markup before the placeholders are filled.
-            dres = Server.HtmlDecode(reader.ReadToEnd())
+            strHTML = Server.HtmlDecode(reader.ReadToEnd())
             reader.Close()
 
-            HospitalInformationIncReport(dres, "P")
+            HospitalInformationIncReport(strHTML, "P")
 
             Dim strPatientId As String = CStr(Session("CRMPtno"))
 
@@ -70,7 +70,7 @@ Partial Class CRM_CRMPrint
             _genfun.ConvertToDate(Request("fdate"), fdate1, "dd/MM/yyyy")
             _genfun.ConvertToDate(Request("tdate"), tdate1, "dd/MM/yyyy")
 
-            all_bill = cr.GetPatientWiseItemAnalysis(fdate1, tdate1, strPatientId, Session("HoCode"))
+            dtReport = cr.GetPatientWiseItemAnalysis(fdate1, tdate1, strPatientId, Session("HoCode"))
             Dim intVisitCount As Integer = 0
             Dim intConsultCount As Double = 0
             Dim inttotalVtime As Double = 0
@@ -82,7 +82,7 @@ Partial Class CRM_CRMPrint
             Dim intRCount As Integer = 0
             ' When the query returns no rows the table is never started, and [Details] is replaced
             ' by an empty string.
-            If all_bill.Rows.Count > 0 Then
+            If dtReport.Rows.Count > 0 Then
                 ' The header has eleven columns. Every data row and average row must write the
                 ' same number of cells to stay aligned.
                 ssb.AppendLine("<table id='tblStoreIssue' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 40px;text-align: center;'>")
@@ -141,10 +141,10 @@ Partial Class CRM_CRMPrint
 
                 Dim strGrpQueueDate As Date
 
-                For i As Integer = 0 To all_bill.Rows.Count - 1
+                For i As Integer = 0 To dtReport.Rows.Count - 1
                     ' When VSD_DATE is null, strVSDDate keeps the previous row's date, so that row
                     ' stays in the current day group.
-                    If Not IsDBNull(all_bill.Rows(i)("VSD_DATE")) Then strCurrentDate = _genfun.GetDateString(CDate(all_bill.Rows(i)("VSD_DATE")), "dd/MM/yyyy") Else strCurrentDate = ""
+                    If Not IsDBNull(dtReport.Rows(i)("VSD_DATE")) Then strCurrentDate = _genfun.GetDateString(CDate(dtReport.Rows(i)("VSD_DATE")), "dd/MM/yyyy") Else strCurrentDate = ""
                     If strCurrentDate <> "" Then _genfun.ConvertToDate(strCurrentDate, strVSDDate, "dd/MM/yyyy")
                     ' Rows are grouped by visit date in the order they arrive. A change of date
                     ' closes the previous day with its average row and starts a new group.
@@ -223,7 +223,7 @@ Partial Class CRM_CRMPrint
                     End If
                     ' The consultation start is taken before the visit time, because the same-day
                     ' check further down needs both.
-                    If Not IsDBNull(all_bill.Rows(i)("CONSULT_START_DATE")) Then strCurrentConsultStartDate = _genfun.GetDateString(CDate(all_bill.Rows(i)("CONSULT_START_DATE")), "dd/MM/yyyy hh:mm:ss tt") Else strCurrentConsultStartDate = ""
+                    If Not IsDBNull(dtReport.Rows(i)("CONSULT_START_DATE")) Then strCurrentConsultStartDate = _genfun.GetDateString(CDate(dtReport.Rows(i)("CONSULT_START_DATE")), "dd/MM/yyyy hh:mm:ss tt") Else strCurrentConsultStartDate = ""
                     If strCurrentConsultStartDate <> "" Then
                         _genfun.ConvertToDate(strCurrentConsultStartDate, strQueueStartDate, "dd/MM/yyyy hh:mm:ss tt")
                         ' Every timestamp is rounded to the whole minute before any difference is
@@ -242,7 +242,7 @@ Partial Class CRM_CRMPrint
                     ' null visit time also resets strVSDTime, and a value from an earlier row is
                     ' not reused, since these variables live outside the loop. The other nullable
                     ' time columns below use the same pattern.
-                    If Not IsDBNull(all_bill.Rows(i)("VSD_TIME")) Then strCurrentVisitStartDate = _genfun.GetDateString(CDate(all_bill.Rows(i)("VSD_TIME")), "dd/MM/yyyy hh:mm:ss tt") Else strCurrentVisitStartDate = "" : strVSDTime = CDate("#12:00:00 AM#")
+                    If Not IsDBNull(dtReport.Rows(i)("VSD_TIME")) Then strCurrentVisitStartDate = _genfun.GetDateString(CDate(dtReport.Rows(i)("VSD_TIME")), "dd/MM/yyyy hh:mm:ss tt") Else strCurrentVisitStartDate = "" : strVSDTime = CDate("#12:00:00 AM#")
 
                     If strCurrentVisitStartDate <> "" Then
                         _genfun.ConvertToDate(strCurrentVisitStartDate, strVSDTime, "dd/MM/yyyy hh:mm:ss tt")
@@ -254,7 +254,7 @@ Partial Class CRM_CRMPrint
                     End If
 
                     ' Ent_Date feeds the Vitals column.
-                    If Not IsDBNull(all_bill.Rows(i)("Ent_Date")) Then strCurrentLabDate = _genfun.GetDateString(CDate(all_bill.Rows(i)("Ent_Date")), "dd/MM/yyyy hh:mm:ss tt") Else strCurrentLabDate = "" : strQueueAuthDate = CDate("#12:00:00 AM#")
+                    If Not IsDBNull(dtReport.Rows(i)("Ent_Date")) Then strCurrentLabDate = _genfun.GetDateString(CDate(dtReport.Rows(i)("Ent_Date")), "dd/MM/yyyy hh:mm:ss tt") Else strCurrentLabDate = "" : strQueueAuthDate = CDate("#12:00:00 AM#")
                     If strCurrentLabDate <> "" Then
                         _genfun.ConvertToDate(strCurrentLabDate, strQueueAuthDate, "dd/MM/yyyy hh:mm:ss tt")
                         If strQueueAuthDate.Second > 30 Then
@@ -267,7 +267,7 @@ Partial Class CRM_CRMPrint
                     ' same calendar day as its visit time. Any other row is skipped entirely: it
                     ' gets no serial number, no date header and no share in the day's averages.
                     If strCurrentConsultStartDate <> "" And strVSDTime.Date = strQueueStartDate.Date Then
-                        If Not IsDBNull(all_bill.Rows(i)("BMD_DATE")) Then strCurrentBilldate = _genfun.GetDateString(CDate(all_bill.Rows(i)("BMD_DATE")), "dd/MM/yyyy hh:mm:ss tt") Else strCurrentBilldate = "" : strOutComeTime = CDate("#12:00:00 AM#")
+                        If Not IsDBNull(dtReport.Rows(i)("BMD_DATE")) Then strCurrentBilldate = _genfun.GetDateString(CDate(dtReport.Rows(i)("BMD_DATE")), "dd/MM/yyyy hh:mm:ss tt") Else strCurrentBilldate = "" : strOutComeTime = CDate("#12:00:00 AM#")
                         If strCurrentBilldate <> "" Then
                             _genfun.ConvertToDate(strCurrentBilldate, strOutComeTime, "dd/MM/yyyy hh:mm:ss tt")
                             If strOutComeTime.Second > 30 Then
@@ -276,7 +276,7 @@ Partial Class CRM_CRMPrint
                                 strOutComeTime = strOutComeTime.AddSeconds(-CInt(strOutComeTime.Second))
                             End If
                         End If
-                        If Not IsDBNull(all_bill.Rows(i)("billdate")) Then strBilldate = _genfun.GetDateString(CDate(all_bill.Rows(i)("billdate")), "dd/MM/yyyy hh:mm:ss tt") Else strBilldate = "" : strOutComeDate = CDate("#12:00:00 AM#")
+                        If Not IsDBNull(dtReport.Rows(i)("billdate")) Then strBilldate = _genfun.GetDateString(CDate(dtReport.Rows(i)("billdate")), "dd/MM/yyyy hh:mm:ss tt") Else strBilldate = "" : strOutComeDate = CDate("#12:00:00 AM#")
                         If strBilldate <> "" Then
                             _genfun.ConvertToDate(strBilldate, strOutComeDate, "dd/MM/yyyy hh:mm:ss tt")
                             If strOutComeDate.Second > 30 Then
@@ -286,7 +286,7 @@ Partial Class CRM_CRMPrint
                             End If
                         End If
 
-                        If Not IsDBNull(all_bill.Rows(i)("pharmdate")) Then strpharmaDate = _genfun.GetDateString(CDate(all_bill.Rows(i)("pharmdate")), "dd/MM/yyyy hh:mm:ss tt") Else strpharmaDate = "" : datePharmaStart = CDate("#12:00:00 AM#")
+                        If Not IsDBNull(dtReport.Rows(i)("pharmdate")) Then strpharmaDate = _genfun.GetDateString(CDate(dtReport.Rows(i)("pharmdate")), "dd/MM/yyyy hh:mm:ss tt") Else strpharmaDate = "" : datePharmaStart = CDate("#12:00:00 AM#")
                         If strpharmaDate <> "" Then
                             _genfun.ConvertToDate(strpharmaDate, datePharmaStart, "dd/MM/yyyy hh:mm:ss tt")
                             If datePharmaStart.Second > 30 Then
@@ -316,10 +316,10 @@ Partial Class CRM_CRMPrint
                         ssb.AppendLine(intRCount)
                         ssb.AppendLine("</td>")
                         ssb.AppendLine("<td style='font-size:13px;text-align: left;'>")
-                        ssb.AppendLine(Server.HtmlEncode(Convert.ToString(IIf(IsDBNull(all_bill.Rows(i)("PT_NO")), "", all_bill.Rows(i)("PT_NO")))))
+                        ssb.AppendLine(Server.HtmlEncode(Convert.ToString(IIf(IsDBNull(dtReport.Rows(i)("PT_NO")), "", dtReport.Rows(i)("PT_NO")))))
                         ssb.AppendLine("</td>")
                         ssb.AppendLine("<td style='font-size:13px;text-align: left;'>")
-                        ssb.AppendLine(Server.HtmlEncode(Convert.ToString(IIf(IsDBNull(all_bill.Rows(i)("PTC_NAME")), "", all_bill.Rows(i)("PTC_NAME")))))
+                        ssb.AppendLine(Server.HtmlEncode(Convert.ToString(IIf(IsDBNull(dtReport.Rows(i)("PTC_NAME")), "", dtReport.Rows(i)("PTC_NAME")))))
                         ssb.AppendLine("</td>")
                         If strCurrentVisitStartDate = "" Then
                             ssb.AppendLine("<td style='font-size:13px;text-align: left;'>")
@@ -511,21 +511,21 @@ Partial Class CRM_CRMPrint
             End If
             ' Patient fields are HTML-encoded here. [Details] receives the table markup as built,
             ' whose patient ID and name cells were already encoded.
-            dres = dres.Replace("[PatientID]", Server.HtmlEncode(patientInfo.PtId))
-            dres = dres.Replace("[PatientName]", Server.HtmlEncode(patientInfo.PtName))
-            dres = dres.Replace("[Gender]", Server.HtmlEncode(patientInfo.PtGender))
-            dres = dres.Replace("[DOB]", Server.HtmlEncode(patientInfo.PtDob))
-            dres = dres.Replace("[Address]", Server.HtmlEncode(patientInfo.PtAddress))
-            dres = dres.Replace("[Mobile]", Server.HtmlEncode(patientInfo.PtMobile))
-            dres = dres.Replace("[AGE]", Server.HtmlEncode(patientInfo.PtAge))
-            dres = dres.Replace("[REPOTITLE]", "Patient Waiting Time Analysis")
-            dres = dres.Replace("[Details]", ssb.ToString)
+            strHTML = strHTML.Replace("[PatientID]", Server.HtmlEncode(patientInfo.PtId))
+            strHTML = strHTML.Replace("[PatientName]", Server.HtmlEncode(patientInfo.PtName))
+            strHTML = strHTML.Replace("[Gender]", Server.HtmlEncode(patientInfo.PtGender))
+            strHTML = strHTML.Replace("[DOB]", Server.HtmlEncode(patientInfo.PtDob))
+            strHTML = strHTML.Replace("[Address]", Server.HtmlEncode(patientInfo.PtAddress))
+            strHTML = strHTML.Replace("[Mobile]", Server.HtmlEncode(patientInfo.PtMobile))
+            strHTML = strHTML.Replace("[AGE]", Server.HtmlEncode(patientInfo.PtAge))
+            strHTML = strHTML.Replace("[REPOTITLE]", "Patient Waiting Time Analysis")
+            strHTML = strHTML.Replace("[Details]", ssb.ToString)
             ' The session user name is converted to proper case before encoding.
-            dres = dres.Replace("[UserName]", Server.HtmlEncode(StrConv(CStr(Session("UserName")), VbStrConv.ProperCase)))
+            strHTML = strHTML.Replace("[UserName]", Server.HtmlEncode(StrConv(CStr(Session("UserName")), VbStrConv.ProperCase)))
             ' The printed date is uppercased so the month abbreviation and AM/PM appear in
             ' capitals.
-            dres = dres.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Date.Now, "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
-            PrintAreaDiv.InnerHtml = dres
+            strHTML = strHTML.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Date.Now, "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
+            PrintAreaDiv.InnerHtml = strHTML
             ' The parent page shows its main content and hides the loading panel only after the
             ' report is in place.
             _genfun.RunScript(Me, "window.parent.$('#DivMainPage').css('display','');", True)
