@@ -22,7 +22,7 @@ Partial Class CRM_CRMPrint
             Dim bool As Boolean = False
             Dim _dt1 As Data.DataTable = New Data.DataTable()
             Dim _patient As CrmPatientInfo = New CrmPatientInfo(), Param As String
-            Dim PtMoblie As String
+            Dim PtMobile As String
             Param = Session("CRMPtno")
             ' A missing CRMPtno session value makes Trim throw. The Catch below then shows "Print
             ' Failed". A blank value skips the lookup and leaves the patient fields at their
@@ -42,17 +42,17 @@ Partial Class CRM_CRMPrint
                     ' Both numbers present gives "phone Mob:mobile", for example "111 Mob:222".
                     ' When only one is present, that one is used alone.
                     If row("PtPhone").ToString().Trim().Length > 0 And row("PtMobile").ToString().Trim().Length > 0 Then
-                        PtMoblie = row("PtPhone") & " Mob:" & row("PtMobile")
+                        PtMobile = row("PtPhone") & " Mob:" & row("PtMobile")
                     ElseIf row("PtPhone").ToString().Trim().Length <= 0 And row("PtMobile").ToString().Trim().Length > 0 Then
-                        PtMoblie = row("PtMobile")
+                        PtMobile = row("PtMobile")
                     ElseIf row("PtPhone").ToString().Trim().Length > 0 And row("PtMobile").ToString().Trim().Length <= 0 Then
-                        PtMoblie = row("PtPhone")
+                        PtMobile = row("PtPhone")
                     Else
                         ' Both values are blank after trimming. A null mobile becomes an empty
                         ' string; otherwise the blank value is kept.
-                        PtMoblie = If(IsDBNull(row("PtMobile")), "", row("PtMobile"))
+                        PtMobile = If(IsDBNull(row("PtMobile")), "", row("PtMobile"))
                     End If
-                    _patient.PtMobile = PtMoblie
+                    _patient.PtMobile = PtMobile
                 Next
             End If
 
@@ -220,7 +220,7 @@ Partial Class CRM_CRMPrint
             Dim sb As New System.Text.StringBuilder()
             Dim _dt1 As Data.DataTable = New Data.DataTable()
             Dim _patient As CrmPatientInfo = New CrmPatientInfo(), Param As String
-            Dim PtMoblie As String
+            Dim PtMobile As String
             Param = Session("CRMPtno")
             If Param.Trim().Length > 0 Then
                 _dt1 = _Dal.GetPatientDetails(Param)
@@ -232,15 +232,15 @@ Partial Class CRM_CRMPrint
                     _patient.PtAge = If(Not IsDBNull(row("PtAge")), row("PtAge"), "")
                     _patient.PtAddress = row("AddressAll")
                     If row("PtPhone").ToString().Trim().Length > 0 And row("PtMobile").ToString().Trim().Length > 0 Then
-                        PtMoblie = row("PtPhone") & " Mob:" & row("PtMobile")
+                        PtMobile = row("PtPhone") & " Mob:" & row("PtMobile")
                     ElseIf row("PtPhone").ToString().Trim().Length <= 0 And row("PtMobile").ToString().Trim().Length > 0 Then
-                        PtMoblie = row("PtMobile")
+                        PtMobile = row("PtMobile")
                     ElseIf row("PtPhone").ToString().Trim().Length > 0 And row("PtMobile").ToString().Trim().Length <= 0 Then
-                        PtMoblie = row("PtPhone")
+                        PtMobile = row("PtPhone")
                     Else
-                        PtMoblie = If(IsDBNull(row("PtMobile")), "", row("PtMobile"))
+                        PtMobile = If(IsDBNull(row("PtMobile")), "", row("PtMobile"))
                     End If
-                    _patient.PtMobile = PtMoblie
+                    _patient.PtMobile = PtMobile
                 Next
             End If
 
