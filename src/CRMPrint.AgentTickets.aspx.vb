@@ -12,8 +12,8 @@ Partial Class CRM_CRMPrint
     ''' </summary>
     Private Sub AgentwiseTicket()
         Try
-            Dim ds As DataTable = New DataTable
-            Dim sHead As String = ""
+            Dim dtTickets As DataTable = New DataTable
+            Dim sHtml As String = ""
             Dim dFrom As Date
             Dim dTo As Date
             Dim Crmbll As New CrmBLL()
@@ -28,7 +28,7 @@ Partial Class CRM_CRMPrint
             HtmlFile = Server.MapPath("~") & "/CRM/html/"
             Dim dir As New System.IO.FileInfo(HtmlFile & "PrintCRMReport.html")
             Dim str As System.IO.StreamReader = dir.OpenText
-            sHead = Server.HtmlDecode(str.ReadToEnd)
+            sHtml = Server.HtmlDecode(str.ReadToEnd)
             str.Close()
             Dim RptType = Request("Type")
 
@@ -41,14 +41,14 @@ Partial Class CRM_CRMPrint
             ' other combination takes the single-agent branch, which passes ddlValue through
             ' unchanged.
             If Request("Type") = "Agent" And Request("ddlValue") = "ALL" Then
-                HospitalInformationIncReport(sHead, "P")
+                HospitalInformationIncReport(sHtml, "P")
                 Dim Condition As String = ""
                 ddlvalue = ""
-                ds = Crmbll.GetTicketDetailsReports(dFrom, dTo, ddlvalue, Condition, RptType)
+                dtTickets = Crmbll.GetTicketDetailsReports(dFrom, dTo, ddlvalue, Condition, RptType)
                 ' Text columns must be encoded here, before any row value is concatenated into
                 ' markup. The loops below append string values raw and rely on this step.
-                HtmlEncodeTextColumns(ds)
-                If ds.Rows.Count > 0 Then
+                HtmlEncodeTextColumns(dtTickets)
+                If dtTickets.Rows.Count > 0 Then
                     sbPrintRslt.AppendLine("<table id='tblTaskSummary' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 12px;text-align:left;font-size:8px'>")
                     sbPrintRslt.AppendLine("<thead id='thead1' style='background: #e3e2e2;width:32px'>")
                     sbPrintRslt.AppendLine("<tr style='height:32px'>")
@@ -87,7 +87,7 @@ Partial Class CRM_CRMPrint
                     ' The row markup is repeated three times: the group-start branch, the
                     ' continuation branch and the single-agent loop. A column change has to be
                     ' made in all three, or the cells stop lining up under the header.
-                    For Each Dr As DataRow In ds.Rows
+                    For Each Dr As DataRow In dtTickets.Rows
                         ' This group break only works if the rows arrive ordered by
                         ' CTC_AGENTUSCODE. If one agent's rows are split up, that agent's header
                         ' row is printed again. A DBNull or empty agent code compares equal to the
@@ -202,21 +202,21 @@ Partial Class CRM_CRMPrint
                 End If
 
             Else
-                HospitalInformationIncReport(sHead, "P")
+                HospitalInformationIncReport(sHtml, "P")
                 Dim Condition As String = ""
                 ddlvalue = Request("ddlValue")
-                ds = Crmbll.GetTicketDetailsReports(dFrom, dTo, ddlvalue, Condition, RptType)
-                HtmlEncodeTextColumns(ds)
+                dtTickets = Crmbll.GetTicketDetailsReports(dFrom, dTo, ddlvalue, Condition, RptType)
+                HtmlEncodeTextColumns(dtTickets)
                 ' With no rows, sbPrintRslt stays empty and [Details] is replaced with an empty
                 ' string. The page then prints only the template header.
-                If ds.Rows.Count > 0 Then
+                If dtTickets.Rows.Count > 0 Then
                     sbPrintRslt.AppendLine("<div> <table style='margin-left: 1%;width:97%;padding-top:10px '>")
                     sbPrintRslt.AppendLine("   <tr style='text-align:left ;font-weight:bold;'>")
                     sbPrintRslt.AppendLine(" <td style='width:4%'>Agent :</td>")
                     sbPrintRslt.AppendLine("    <td style='width:90%;text-align:left '><b>")
                     ' The agent name is taken from the first row only, so this assumes every
                     ' returned row belongs to the selected agent.
-                    If Not IsDBNull(ds.Rows(0)("AGENTNAME")) Then : sbPrintRslt.AppendLine(ds.Rows(0)("AGENTNAME")) : End If
+                    If Not IsDBNull(dtTickets.Rows(0)("AGENTNAME")) Then : sbPrintRslt.AppendLine(dtTickets.Rows(0)("AGENTNAME")) : End If
                     sbPrintRslt.AppendLine("</b></td>")
                     sbPrintRslt.AppendLine("</table></div>")
                     sbPrintRslt.AppendLine("<table id='tblTaskSummary' width='100%' border='0' cellpadding='2'  cellspacing='0' class='datTbl' style='margin-top: 12px;text-align:left;font-size:8px'>")
@@ -255,7 +255,7 @@ Partial Class CRM_CRMPrint
                     sbPrintRslt.AppendLine("   </tr>")
                     sbPrintRslt.Append("</thead>")
 
-                    For Each Dr As DataRow In ds.Rows
+                    For Each Dr As DataRow In dtTickets.Rows
                         SlNo = SlNo + 1
                         sbPrintRslt.AppendLine("<tr  >")
                         sbPrintRslt.AppendLine("<td   style='width:2%;padding-left:5px' class='TdBorder'>")
@@ -307,22 +307,22 @@ Partial Class CRM_CRMPrint
             End If
             ' The dates are echoed from the request, so they are encoded here.
             ' HtmlEncodeTextColumns only covers the DataTable.
-            sHead = sHead.Replace("[FromDate]", Server.HtmlEncode(fdate))
-            sHead = sHead.Replace("[ToDate]", Server.HtmlEncode(todate))
+            sHtml = sHtml.Replace("[FromDate]", Server.HtmlEncode(fdate))
+            sHtml = sHtml.Replace("[ToDate]", Server.HtmlEncode(todate))
             _genfun.ConvertToDate(fdate, dFrom, "dd/MM/yyyy")
             _genfun.ConvertToDate(todate, dTo, "dd/MM/yyyy")
             ' The same title is used for both the grouped and the single-agent layout.
-            sHead = sHead.Replace("[REPOTITLE]", "Agent wise Task")
-            sHead = sHead.Replace("[UserName]", Server.HtmlEncode(StrConv(Session("UserName"), VbStrConv.ProperCase)))
+            sHtml = sHtml.Replace("[REPOTITLE]", "Agent wise Task")
+            sHtml = sHtml.Replace("[UserName]", Server.HtmlEncode(StrConv(Session("UserName"), VbStrConv.ProperCase)))
             ' StrConv Uppercase capitalises the whole formatted string, including the month
             ' abbreviation.
-            sHead = sHead.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Date.Now, "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
+            sHtml = sHtml.Replace("[PrintedDate]", StrConv(New GenFunction().GetDateString(Date.Now, "dd-MMM-yyyy hh:mm tt"), VbStrConv.Uppercase))
             ' [Details] is substituted last, so a placeholder written in ticket text is printed as
             ' it is. HtmlEncode leaves square brackets unchanged.
-            sHead = sHead.Replace("[Details]", sbPrintRslt.ToString)
-            ' InnerHtml takes the string as markup. Any value that reached sHead without passing
+            sHtml = sHtml.Replace("[Details]", sbPrintRslt.ToString)
+            ' InnerHtml takes the string as markup. Any value that reached sHtml without passing
             ' through HtmlEncode is rendered as HTML.
-            PrintAreaDiv.InnerHtml = sHead
+            PrintAreaDiv.InnerHtml = sHtml
         Catch ex As Exception
             ' The log entry records the method name and the raw URL so the failing request can be
             ' identified. The exception is not rethrown, and PrintAreaDiv keeps whatever it held
